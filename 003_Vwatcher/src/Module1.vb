@@ -377,6 +377,12 @@ Partial Module Module1
         End Try
         Return result
     End Function
+    ''' <summary>
+    ''' True when the window is the foreground window or the top of the z-order.
+    ''' </summary>
+    Public Function IsTopMost(MWH As IntPtr) As Boolean
+        Return MWH <> IntPtr.Zero AndAlso (GetForegroundWindow() = MWH OrElse GetTopWindow(IntPtr.Zero) = MWH)
+    End Function
     Public Sub MakeTopMost(MWH As IntPtr)
         Try
             SetForegroundWindow(MWH)
@@ -503,7 +509,7 @@ Partial Module Module1
     Private Function MapSourceFileToExeDir(ByVal localsourceDir As String, ByVal sourceFileFullPath As String) As String
         Dim result As String = ""
         Try
-            Dim SourceFileRelativePath As String = IO.Path.GetRelativePath(localsourceDir, sourceFileFullPath)
+            Dim SourceFileRelativePath As String = GetRelativePath(localsourceDir, sourceFileFullPath)
             result = IO.Path.Combine(ExeDir, SourceFileRelativePath)
         Catch ex As Exception
             If (Not String.IsNullOrEmpty(ex.Message)) Then
