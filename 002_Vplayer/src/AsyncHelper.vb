@@ -5,6 +5,8 @@
 Public Class data4url
 
     Public id, sourceurl, callingurl, url As String
+    ''' <summary>MainBID is the entry's own browser id; a popup's popid is its opener's MainBID.</summary>
+    Public popid, MainBID As String
     Public x, y, width, height As Double
     Public b4url As Microsoft.Web.WebView2.WinForms.WebView2 = Nothing
     Public FrameLoaded As Boolean = False
@@ -28,7 +30,7 @@ Public Class data4url
     Public allowmultipleframeload As Boolean = False
 
 End Class
-Public Class syvelioIFrame
+Public Class cosIFrame
     Public wv2IFrame As Microsoft.Web.WebView2.Core.CoreWebView2Frame
     Public parameter As String = ""
     Public URL As String = ""
@@ -47,13 +49,13 @@ Public Class FramePostMessage
 End Class
 
 ''' <summary>
-''' Repeating timer bound to either a data4url or a syvelioIFrame. Elapsed runs on a thread-pool
+''' Repeating timer bound to either a data4url or a cosIFrame. Elapsed runs on a thread-pool
 ''' thread, so handler code that touches a WebView2 control has to marshal to the UI thread.
 ''' </summary>
 Public Class FrameTimer
     Private _timer As System.Timers.Timer
     Public ReadOnly Property _data4url As data4url
-    Public ReadOnly Property _syvelioIframe As syvelioIFrame
+    Public ReadOnly Property _syvelioIframe As cosIFrame
     Public ReadOnly Property _autostart As Boolean
     Public ReadOnly Property _type As String
     ''' <summary>
@@ -61,7 +63,7 @@ Public Class FrameTimer
     ''' throw. That exception is swallowed and _timer stays Nothing, so later Start and kill calls
     ''' end in their own Catch blocks.
     ''' </summary>
-    Public Sub New(interval As Double, Atype As String, Adata4url As data4url, AcosIframe As syvelioIFrame, Aautostart As Boolean)
+    Public Sub New(interval As Double, Atype As String, Adata4url As data4url, AcosIframe As cosIFrame, Aautostart As Boolean)
         Try
             _type = Atype
             _data4url = Adata4url

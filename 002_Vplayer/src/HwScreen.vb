@@ -14,6 +14,9 @@ Public Class hwscreen
     Public Property sclX As Single
     Public Property sclY As Single
     Public Property devicename As String
+    Public Property DisplayName As String
+    Public Property frequency As UInteger
+    Public Property bitsperpel As UInteger
     Public Property deviceid As String
     Public Property devicestring As String
     Public Property active As Boolean

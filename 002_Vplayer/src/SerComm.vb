@@ -15,6 +15,7 @@ Public Class SerComm
     Private _sp As scomm
     Public pid As String = "" 'id of serial controller
     Public name As String = "" 'name of serial controller
+    Public Port As String = "" 'COM port name the controller was opened on
     Private description As String = "" 'description of serial controller
     Private protocol As String = "" 'supported protocol of serial controller
     Public isUsed As Boolean = False 'is use to execute cos functions
@@ -79,6 +80,7 @@ Public Class SerComm
 
                 _serialPort = New SerialPort()
                 _serialPort.PortName = Me.SetPortName(sc.Comport)
+                Port = _serialPort.PortName
                 _serialPort.BaudRate = Me.SetPortBaudRate(sc.Baudrate)
                 _serialPort.Parity = Me.SetPortParity(sc.Parity)
                 _serialPort.DataBits = Me.SetPortDataBits(sc.Databits)

@@ -109,7 +109,9 @@ Partial Public Class VplayerF
 
     Public Async Sub UploadConfigFile(filepath As String) 'Configfile raufladen, falls es per cosBOtschafter aufgerufen wird.
         Try
-            Using myclient As HttpClient = GetHTTPClient(), myresponse As New HttpResponseMessage()
+            Dim myclient As HttpClient = GetHTTPClient()
+            Dim myresponse As New HttpResponseMessage()
+            Using myclient
                 If File.Exists(ConfigFile) Then
                     If Not String.IsNullOrEmpty(filepath) Then
                         Dim uriofrssstation As Uri = Nothing

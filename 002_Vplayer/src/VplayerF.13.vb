@@ -77,7 +77,7 @@ Partial Public Class VplayerF
                         ' The server wraps its payload in a "d" property. Escaped slashes are
                         ' unescaped before the value is handed on.
                         Dim val As String = JsonConvert.DeserializeObject(Of RespString)(ret).d.Replace("\/", "/")
-                        SetHuthArtsInVI(val, "true")
+                        SetVeltatroArtsInVI(val, "true")
                     End If
                 Catch ex As Exception
                     ' Exceptions with an empty message go unlogged, but their message still

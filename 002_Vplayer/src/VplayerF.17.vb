@@ -198,6 +198,9 @@ Partial Public Class VplayerF
                         screen.y = orig_dev_data.dmPosition.y
                         screen.width = orig_dev_data.dmPelsWidth
                         screen.height = orig_dev_data.dmPelsHeight
+                        screen.frequency = orig_dev_data.dmDisplayFrequency
+                        screen.bitsperpel = orig_dev_data.dmBitsPerPel
+                        screen.DisplayName = screen.name
 
                     Next
 
@@ -341,6 +344,9 @@ Partial Public Class VplayerF
                                         selScreen.y = orig_dev_data1.dmPosition.y
                                         selScreen.width = orig_dev_data1.dmPelsWidth
                                         selScreen.height = orig_dev_data1.dmPelsHeight
+                                        selScreen.frequency = orig_dev_data1.dmDisplayFrequency
+                                        selScreen.bitsperpel = orig_dev_data1.dmBitsPerPel
+                                        selScreen.DisplayName = screen.DisplayName
 
                                     Else
                                         'Der Bildschirm am Anschluss aus der Config wurde gefunden.
@@ -480,6 +486,9 @@ Partial Public Class VplayerF
                                                 selScreen.y = orig_dev_data5.dmPosition.y
                                                 selScreen.width = orig_dev_data5.dmPelsWidth
                                                 selScreen.height = orig_dev_data5.dmPelsHeight
+                                                selScreen.frequency = orig_dev_data5.dmDisplayFrequency
+                                                selScreen.bitsperpel = orig_dev_data5.dmBitsPerPel
+                                                selScreen.DisplayName = screen.DisplayName
                                             End If
 
                                         Else

@@ -65,7 +65,6 @@ Partial Public Class VplayerF
 
     End Function
 
-    Delegate Sub StopBrowserDelegate()
 
     Public Async Function StopCEF() As Task
         Try
@@ -94,7 +93,6 @@ Partial Public Class VplayerF
 
     End Function
 
-    Delegate Sub StopCEFDelegate()
 
     Private Async Function GetJWT() As Task
         Dim Httpclient As HttpClient = GetHTTPClient()

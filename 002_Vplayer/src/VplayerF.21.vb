@@ -31,7 +31,7 @@ Partial Public Class VplayerF
     ''' Sends crash and reload details to the CD server. The four cr_ fields of DCR are cleared only
     ''' after the server answers "true", so a failed send leaves them in place for the next call.
     ''' </summary>
-    Public Async Function SendStatus2CD(data As Classes.TCPServer.DCRStatusJSON) As Task
+    Public Async Function SendStatus2CD(data As DCRStatusJSON) As Task
         Using Client = GetHTTPClient()
             Dim Response As System.Net.Http.HttpResponseMessage = Nothing
                 Try
@@ -95,7 +95,7 @@ Partial Public Class VplayerF
     ''' <summary>
     ''' As an Async Sub this cannot be awaited, so every failure must be handled inside.
     ''' </summary>
-    Public Async Sub AddDeviceSatus(data As Classes.TCPServer.DStatusJSON)
+    Public Async Sub AddDeviceSatus(data As DStatusJSON)
         Dim uriResult As Uri = Nothing
         Dim validuri As Boolean = Uri.TryCreate(CDUrl, UriKind.Absolute, uriResult)
         If validuri = False Then Exit Sub

@@ -42,7 +42,7 @@ Partial Public Class VplayerF
                                     ' The frame must also be listed in CBIFrames, compared by
                                     ' reference. An unlisted frame is only logged and skipped.
                                     If (CBIFrames.Find(Function(ifr)
-                                                           Return (ifr.cIFrame Is wv2IFrame)
+                                                           Return (ifr.wv2IFrame Is wv2IFrame)
                                                        End Function)) IsNot Nothing Then
                                         DebugWrite(GetCaller("ExecuteMacro4iframe"), $"ExecuteMacro4iframe vor Macro URL: {d4Url.url}")
                                         Await ExecutePageMacroF(wv2IFrame, d4Url)

@@ -102,9 +102,9 @@ Partial Public Class VplayerF
                     If webViewdata.isPopup Then
                         Dim webViewParentData As data4url = Nothing
                         ' The parent is looked up only when one of these flags is set. It is the
-                        ' entry whose b4url equals the popup's b4url.
+                        ' entry whose MainBID is the popup's popid.
                         If webViewdata.restartonce OrElse webViewdata.hideshowwindow OrElse webViewdata.closeurl Then
-                            webViewParentData = B4UrlList.Find(Function(ul) ul.b4url.TrimEnd("/"c) = webViewdata.b4url)
+                            webViewParentData = B4UrlList.Find(Function(ul) ul.MainBID = webViewdata.popid)
                         End If
                         ' The popup is stopped before the keyboard injection. The injection
                         ' addresses the window by b4url, not by this webView.

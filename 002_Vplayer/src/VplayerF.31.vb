@@ -164,7 +164,7 @@ Partial Public Class VplayerF
                     Case "true"
                         ScreenState = True
                         ' This is skipped while the player is still starting.
-                        If Not PlayerIsStarting Then Await SetSyvelioScreens(True)
+                        If Not PlayerIsStarting Then Await SetCosScreens(True)
                         ' Exit Select still reaches UploadConfig_hw below.
                         If chromeBrowser Is Nothing Then Exit Select 'nicht gestartet
                         ' F5 Reload auf die Platzhalterseite um sich von der Displaystate 

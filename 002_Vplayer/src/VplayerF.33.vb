@@ -14,11 +14,7 @@ Partial Public Class VplayerF
     ''' Callers must await the returned Task to get the Boolean result and see any exception.
     ''' </summary>
     Public Delegate Function ExecuteMacro4iframeDelegate(wv2IFrame As CoreWebView2Frame, parameter As String) As Task(Of Boolean)
-    Public Delegate Sub GetScreenCastDelegate()
-    Public Delegate Sub GetScreenshotDelegate()
     Public Delegate Sub HideChrome4URLDelegate(id As String)
-    Public Delegate Sub KillAllChrome4URLDelegate()
-    Public Delegate Sub LoadURLDelegate(url As String)
     Public Delegate Sub MakeCosPlayerTopMostDelegate()
 
     ''' <summary>
@@ -40,7 +36,6 @@ Partial Public Class VplayerF
     Public Delegate Sub RefreshChrome4URLDelegate(id As String)
     Public Delegate Sub SetAliveLabelDelegate(ppc As Integer)
     Public Delegate Sub SetCosPlayerStateDelegate(parameter As String)
-    Public Delegate Sub SetFSStateDelegate(todo As String)
     Public Delegate Sub SetWindowsDisplayStateDelegate(state As Integer)
     Public Delegate Sub ShowChrome4URLDelegate(id As String)
     Public Delegate Sub StartChrome4URLDelegate(parameter As String)
@@ -48,6 +43,5 @@ Partial Public Class VplayerF
     Public Delegate Function StopBrowserDelegate() As Task
     Public Delegate Function StopCEFDelegate() As Task
     Public Delegate Sub StopChrome4URLDelegate(id As String)
-    Public Delegate Sub StopPopup4IDDelegate(id As String)
     Public Delegate Sub StopWinAppDelegate(parameter As String)
 End Class

@@ -15,12 +15,6 @@ Imports System.Drawing.Printing
 Partial Public Class VplayerF
     Inherits Form
 
-    <Runtime.InteropServices.DllImport("gdi32.dll")>
-    Private Shared Function GetDeviceCaps(ByVal hdc As IntPtr, ByVal nIndex As Integer) As Integer
-    End Function
-    <System.Runtime.InteropServices.DllImport("dxva2.dll", SetLastError:=True)>
-    Public Shared Function GetVCPFeatureAndVCPFeatureReply(hMonitor As IntPtr, code As Char, i As IntPtr, ByRef currentValue As UInt32, ByRef maxValue As UInt32) As Boolean
-    End Function
 
 
 
@@ -222,7 +216,7 @@ Partial Public Class VplayerF
             Player.clas.Add(New cla With {.parameter = "--disable-pinch", .value = "1"})
             Player.clas.Add(New cla With {.parameter = "--disable-web-security", .value = "1"})
             Player.clas.Add(New cla With {.parameter = "--allow-file-access-from-files", .value = "1"})
-            Player.clas.Add(New cla With {.parameter = "--syvelio-hiddenpdftoolbaritems", .value = "save"})
+            Player.clas.Add(New cla With {.parameter = "--cos-hiddenpdftoolbaritems", .value = "save"})
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If ex.InnerException IsNot Nothing Then
@@ -310,7 +304,7 @@ Partial Public Class VplayerF
     Private Function IsVWatcherAlive() As String
         Dim msg As String = "false"
         Try
-            Dim procs As Process() = Process.GetProcessesByName("syvelioWatcher")
+            Dim procs As Process() = Process.GetProcessesByName("cosWatcher")
             If procs IsNot Nothing AndAlso procs.Count > 0 Then
                 Dim vw As Process = procs.FirstOrDefault
                 If Not vw.HasExited Then
@@ -473,7 +467,7 @@ Partial Public Class VplayerF
             Dim RSsize As Size
             For Each scr In sc
                 getRealScreenData(scr, RSsize, sclX, sclY)
-                Dim mif As pellaVik.MonitorInfo = DisplaysDDC.Find(Function(md) md.Desktop = scr.DeviceName)
+                Dim mif As pellaVik.MonitorInfo = DisplaysDDC.Find(Function(md) md.Name = scr.DeviceName)
                 Dim PowerByDDC As Boolean = False
                 Dim PowerState As String = "unknown/off"
                 If mif IsNot Nothing Then
@@ -515,7 +509,7 @@ Partial Public Class VplayerF
         Try
             Dim monitors As PHYSICAL_MONITOR() = GetPhysicalMonitors(monitorInfo.Desktop)
             If monitors IsNot Nothing Then
-                Dim c As Char = ChrW(Integer.Parse(code, Globalization.NumberStyles.HexNumber))
+                Dim c As Char = ChrW(Integer.Parse(code, System.Globalization.NumberStyles.HexNumber))
                 Dim CurrentValue As UInt32 = 0
                 Dim MaxValue As UInt32 = 0
                 If GetVCPFeatureAndVCPFeatureReply(monitors(0).hPhysicalMonitor, c, IntPtr.Zero, CurrentValue, MaxValue) Then

@@ -467,7 +467,7 @@ Partial Public Class VplayerF
         Try
 
             ' Relativen Pfad hinzufügen, falls vorhanden
-            Dim relativePath = Path.GetRelativePath(localsourceDir, sourceFileFullPath)
+            Dim relativePath = GetRelativePath(localsourceDir, sourceFileFullPath)
 
             result = Path.Combine(ExeDir, relativePath)
         Catch ex As Exception

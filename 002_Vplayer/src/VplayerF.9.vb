@@ -151,6 +151,8 @@ Partial Public Class VplayerF
                 WriteError($"GetAvailableBrowserVersionString: Fehlermeldung: {ex.Message}")
                 ShowExitMessage($"Bei der Überprüfung auf die installierte WebView2 Version ist ein Fehler aufgetreten. {vbNewLine}{vbNewLine} Fehlermeldung: {ex.Message}", "WebView2 Check")
             End Try
+            ' The runtime check belongs to the .NET 8 build; the .NET Framework 4.8 build has no .NET 8 to look for.
+#If NET8_0_OR_GREATER Then
             Try
                 Dim dotnetversion As Version = Environment.Version
                 If dotnetversion IsNot Nothing Then
@@ -167,6 +169,7 @@ Partial Public Class VplayerF
                 WriteError($".NET Check: Fehlermeldung: {ex.Message}")
                 ShowExitMessage($"Bei der Überprüfung auf die installierte .NET Desktop Runtime Version ist ein Fehler aufgetreten. {vbNewLine}{vbNewLine} Fehlermeldung: {ex.Message}", ".NET Check")
             End Try
+#End If
 
             ' The title combines the player name, the file version, process bitness and the
             ' installed WebView2 runtime version.

@@ -1,9 +1,9 @@
 ''' <summary>
 ''' Two update entries, each with a version string and a URL.
 ''' </summary>
-Public Class syvelioUpdate
+Public Class cosUpdate
     Public Property coswatcher As syvelioUpdateInfo
-    Public Property renveno As syvelioUpdateInfo
+    Public Property cosplayer As syvelioUpdateInfo
     Public Class syvelioUpdateInfo
         Public Property version As String
         Public Property url As String
