@@ -364,10 +364,9 @@ Partial Public Class VplayerF
                 If String.IsNullOrEmpty(url) Then
                     url = Player.loadurl
                 End If
-                ' Reload() refreshes whichever page is currently loaded. The url value, including
-                ' the Player.loadurl substitute, only appears in the debug line. If url is empty
+                ' The browser loads url, or Player.loadurl when url is empty. If url is empty
                 ' and Player is Nothing, the lookup throws and the Catch logs it.
-                chromeBrowser.Reload()
+                chromeBrowser.CoreWebView2.Navigate(url)
                 DebugWrite("LoadURL", $"{url} loaded")
 
             End If
