@@ -79,6 +79,26 @@ Public NotInheritable Class PlayerHost
         UI(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.chromeBrowser, {New KeyEventArgs(key)}))
     End Sub
 
+    ''' <summary>Presses key without waiting for it and hands back the modal dialog it opens.</summary>
+    Public Function PressForDialog(key As Keys) As Form
+        Marshaller.BeginInvoke(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.chromeBrowser, {New KeyEventArgs(key)}))
+        Dim dialog As Form = Nothing
+        WaitFor(Function()
+                    dialog = CType(Marshaller.Invoke(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f IsNot Form AndAlso f.Visible)), Form)
+                    Return dialog IsNot Nothing
+                End Function, "a dialog")
+        Return dialog
+    End Function
+
+    ''' <summary>The message of a MessageBox (Mono draws it from a field).</summary>
+    Public Shared Function MessageText(dialog As Form) As String
+        Return CStr(dialog.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog))
+    End Function
+
+    Public Shared Sub CloseDialog(dialog As Form, Optional result As DialogResult = DialogResult.OK)
+        Marshaller.Invoke(Sub() dialog.DialogResult = result)
+    End Sub
+
     ''' <summary>The object the player registered for page scripts under name.</summary>
     Public Function HostObject(name As String) As Object
         Dim objects = GetType(Microsoft.Web.WebView2.Core.CoreWebView2).GetField("HostObjects", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form.chromeBrowser.CoreWebView2)
