@@ -241,10 +241,7 @@ int GetNumberOfPhysicalMonitorsFromHMONITOR(intptr_t hmonitor, uint32_t *count) 
 int GetPhysicalMonitorsFromHMONITOR(intptr_t hmonitor, uint32_t size, char *monitors) {
     int m = frommonitor(hmonitor);
     if (m < 0 || size < 1) return 0;
-    *(intptr_t *)monitors = 0x200 + m + 1;
-    uint16_t *text = (uint16_t *)(monitors + sizeof(intptr_t));
-    const char *desc = "Stand-in monitor";
-    for (int i = 0; i < 128; i++) text[i] = i < (int)strlen(desc) ? desc[i] : 0;
+    *(intptr_t *)monitors = 0x200 + m + 1;   /* the description is left as given: Mono sizes it by its own rules */
     return 1;
 }
 
