@@ -351,7 +351,8 @@ Partial Public Class VplayerF
                     End If
                     If doit Then
                         Dim p As New Process()
-                        p.StartInfo.FileName = $"""{param(0)}"""
+                        ' The runtime quotes the file name itself where it needs quotes.
+                        p.StartInfo.FileName = param(0)
                         If Not String.IsNullOrEmpty(startparam) Then
                             p.StartInfo.Arguments = startparam
                         End If

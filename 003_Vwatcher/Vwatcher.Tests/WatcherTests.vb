@@ -13,7 +13,9 @@ Public Class WatcherTests
         BinDir = Path.Combine(Root, "bin")
         UpdateDir = Path.Combine(Root, "update")
         Directory.CreateDirectory(BinDir)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cosWatcher.exe"), Path.Combine(BinDir, "cosWatcher.exe"))
+        For Each installed In {"cosWatcher.exe", "cosWatcher.exe.config"}
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, installed), Path.Combine(BinDir, installed))
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -86,6 +88,36 @@ Public Class WatcherTests
         Assert.Equal(2, started.Length)
         Assert.Contains($"p1 {config}", started)
         Assert.Contains($"p2 {config}", started)
+    End Sub
+
+    ''' <summary>The clock comes from the cd host's GetDateTime and is set through SetSystemTime before the players start.</summary>
+    <Fact>
+    Public Sub W2_SetsTheClockFromTheCdHost()
+        Dim port As Integer = FreePort()
+        Dim data As String = Path.Combine(Root, "cd")
+        Directory.CreateDirectory(data)
+        Using server As Process = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cdserver.exe")}"" {port} ""{data}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Try
+                server.StandardOutput.ReadLine()
+                Dim output As String = RunWatcher(FakePlayer(), "p1", "0", "false", "none", "127.0.0.1:" & port, Path.Combine(Root, "config.json"))
+                Assert.Contains("SetSystemTime: Setze Datum/Zeit am Player", output)
+                Assert.DoesNotContain("SetSystemTime hat false", output)
+                Assert.True(output.IndexOf("Setze Datum/Zeit") < output.IndexOf("cosPlayer p1 gestartet"))
+            Finally
+                server.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>W3: a window counts as top-most once it is the one brought to the front.</summary>
+    <Fact>
+    Public Sub W3_IsTopMostAfterMakeTopMost()
+        Dim watcher As Type = Reflection.Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cosWatcher.exe")).GetType("Vwatcher.Module1")
+        Dim isTopMost = Function(h As Integer) CBool(watcher.GetMethod("IsTopMost").Invoke(Nothing, {New IntPtr(h)}))
+        watcher.GetMethod("MakeTopMost").Invoke(Nothing, {New IntPtr(4711)})
+        Assert.True(isTopMost(4711))
+        Assert.False(isTopMost(4712))
+        Assert.False(isTopMost(0))
     End Sub
 
     <Fact>

@@ -171,7 +171,7 @@ int EnumDisplaySettings(const char *device, int32_t modenum, DEVMODEA *dm) {
     int i = modenum < 0 ? mon[m].mode : modenum;
     if (i >= mon[m].nmodes) return 0;
     MODE *md = &mon[m].modes[i];
-    int rot = modenum < 0 && (mon[m].orientation & 1);
+    int rot = modenum < 0 && (mon[m].orientation & 1);     /* the list gives each mode as the monitor has it, unrotated */
     memset(dm, 0, sizeof *dm);
     memcpy(dm->devicename, mon[m].name, 32);
     dm->size = sizeof *dm;
@@ -190,12 +190,13 @@ int32_t ChangeDisplaySettingsEx(const char *device, DEVMODEA *dm, intptr_t hwnd,
     if (m < 0) return -5;                                   /* DISP_CHANGE_BADPARAM */
     if (!dm) return 0;
     uint32_t orientation = dm->fields & DM_DISPLAYORIENTATION ? dm->orientation : (uint32_t)mon[m].orientation;
-    int rot = orientation & 1, mode = mon[m].mode;
+    int mode = mon[m].mode;
     if (dm->fields & (DM_PELSWIDTH | DM_PELSHEIGHT)) {
         mode = -1;
         for (int i = 0; i < mon[m].nmodes && mode < 0; i++) {
             MODE *md = &mon[m].modes[i];
-            if (dm->pelswidth == (rot ? md->height : md->width) && dm->pelsheight == (rot ? md->width : md->height) &&
+            /* the size may come in either orientation: the orientation field decides */
+            if (((dm->pelswidth == md->width && dm->pelsheight == md->height) || (dm->pelswidth == md->height && dm->pelsheight == md->width)) &&
                 (!(dm->fields & DM_BITSPERPEL) || !dm->bitsperpel || dm->bitsperpel == md->bpp) &&
                 (!(dm->fields & DM_DISPLAYFREQUENCY) || dm->frequency <= 1 || dm->frequency == md->freq))
                 mode = i;

@@ -1,0 +1,97 @@
+''' <summary>Screens, monitor power and window state, on the win32 stand-in.</summary>
+Public Class DisplayTests
+
+    Private Shared Function DisplayData(host As PlayerHost) As String
+        Dim dialog As Form = host.PressForDialog(Keys.F7)
+        Dim text As String = PlayerHost.MessageText(dialog)
+        PlayerHost.CloseDialog(dialog)
+        PlayerHost.WaitFor(Function() dialog.IsDisposed OrElse Not dialog.Visible, "the dialog to close")
+        Return text
+    End Function
+
+    <Fact>
+    Public Sub P6_P7_DisplayDataShowsPowerSetByDdcAndByWindows()
+        Using host As New PlayerHost(", ""OnOffDisplayProcess"":""ddc""")
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            Dim shown As String = DisplayData(host)
+            Assert.Contains("Name: Display 0", shown)
+            Assert.Contains("DDC Power Support: True, Power State: on", shown)
+            vi2vp.SetDisplayState(2)
+            Assert.Contains("Power State: off", DisplayData(host))
+            vi2vp.SetDisplayState(-1)
+            Assert.Contains("Power State: on", DisplayData(host))
+            host.Form.Player.OnOffDisplayProcess = "windows"
+            vi2vp.SetDisplayState(2)
+            Assert.Contains("Power State: off", DisplayData(host))
+            vi2vp.SetDisplayState(-1)
+            Assert.Contains("Power State: on", DisplayData(host))
+        End Using
+    End Sub
+
+    ''' <summary>Only -1, 1 and 2 have a DDC value (1, 4, 5); any other state sends 0.</summary>
+    <Fact>
+    Public Sub Rules_SetDisplayStateMapsStatesToD6()
+        Using host As New PlayerHost(", ""OnOffDisplayProcess"":""ddc""")
+            Dim ddc As New pellaVik.DDCTools()
+            Dim monitor = ddc.GetMonitors().First()
+            host.UI(Sub() host.Form.SetDisplayState(1))
+            Assert.Equal(4UI, host.Form.GetPowerStateOfMonitor(monitor, "D6"))
+            host.UI(Sub() host.Form.SetDisplayState(3))
+            Assert.Equal(0UI, host.Form.GetPowerStateOfMonitor(monitor, "D6"))
+            host.UI(Sub() host.Form.SetDisplayState(-1))
+            Assert.Equal(1UI, host.Form.GetPowerStateOfMonitor(monitor, "D6"))
+        End Using
+    End Sub
+
+    ''' <summary>A cloud screens.json that asks for another mode, with ForceDisplaySettings, changes the display; RestoreDisplaySettings returns to the previous mode.</summary>
+    <Fact>
+    Public Sub P5_ScreensJsonModeIsAppliedAndRestored()
+        Dim screens As String = "{""version"":2,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""width"":1920,""height"":1080,""bitsperpel"":32,""frequency"":60," &
+            """devicemodi"":[{""id"":1,""width"":1920,""height"":1080,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":60,""bitsperpel"":32}]}]}"
+        Using host As New PlayerHost(", ""ForceDisplaySettings"":true", prepare:=Sub(h)
+                                                                              h.Server.Put(screens, "devices", "vp", "dev1", "screens.json")
+                                                                              File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"), screens.Replace("""version"":2", """version"":1").Replace("""width"":1920,""height"":1080,""bitsperpel""", """width"":1280,""height"":720,""bitsperpel"""))
+                                                                          End Sub)
+            Dim res As New Vplayer.Resolution()
+            Assert.Equal(1920UI, res.GetDisplayData("Display 0").dmPelsWidth)
+            Assert.Contains("""width"": 1920", File.ReadAllText(Path.Combine(PlayerHost.ExeDir, "screens.json")))
+            Assert.Equal("1280x720x60", res.RestoreDisplaySettings("Display 0"))
+            Assert.Equal(1280UI, res.GetDisplayData("Display 0").dmPelsWidth)
+        End Using
+    End Sub
+
+    ''' <summary>getDMbySpecs takes the first listed mode that fits, -1 matching anything; ChangeDisplaySettings turns a landscape mode to portrait and back.</summary>
+    <Fact>
+    Public Sub Rules_ModeChoiceAndOrientation()
+        Using host As New PlayerHost()
+            Dim res As New Vplayer.Resolution()
+            Dim name As Byte() = res.Str2ByteA("Display 0")
+            Assert.Equal(1280UI, res.getDMbySpecs(name, 720, -1, -1, -1, -1).dmPelsWidth)
+            Assert.Equal(0UI, res.getDMbySpecs(name, 600, 800, 75, -1, -1).dmPelsWidth)
+            Dim screen As New Vplayer.hwscreen With {.name = "Display 0"}
+            Dim mode As New Vplayer.deviceMode With {.width = 1280, .height = 720, .frequency = 60, .bitsperpel = 32}
+            Assert.Equal(Vplayer.Resolution.DISP_CHANGE.Successful, res.ChangeDisplaySettings(screen, mode, False))
+            Dim portrait = res.GetDisplayData("Display 0")
+            Assert.Equal(1UI, portrait.dmDisplayOrientation)
+            Assert.Equal(720UI, portrait.dmPelsWidth)
+            Assert.Equal(Vplayer.Resolution.DISP_CHANGE.Successful, res.ChangeDisplaySettings(screen, mode, True))
+            Assert.Equal(0UI, res.GetDisplayData("Display 0").dmDisplayOrientation)
+            Assert.Equal(Vplayer.Resolution.DISP_CHANGE.NoChangeNeeded, res.ChangeDisplaySettings(screen, mode, True))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P21_PlayerStateAndOtherPrograms()
+        Using host As New PlayerHost()
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            vi2vp.SetCosPlayerState("min")
+            Assert.False(host.Form.IsFSMode)
+            vi2vp.SetCosPlayerState("max")
+            Assert.Equal(FormBorderStyle.None, host.UI(Function() host.Form.FormBorderStyle))
+            vi2vp.StartWinApp("/bin/sleep;37;false;false")
+            PlayerHost.WaitFor(Function() Process.GetProcessesByName("sleep").Any(), "the started program")
+            vi2vp.StopWinApp("/bin/sleep")
+            PlayerHost.WaitFor(Function() Not Process.GetProcessesByName("sleep").Any(), "the program to stop")
+        End Using
+    End Sub
+End Class
