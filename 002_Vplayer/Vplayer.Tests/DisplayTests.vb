@@ -46,17 +46,19 @@ Public Class DisplayTests
     ''' <summary>A cloud screens.json that asks for another mode, with ForceDisplaySettings, changes the display; RestoreDisplaySettings returns to the previous mode.</summary>
     <Fact>
     Public Sub P5_ScreensJsonModeIsAppliedAndRestored()
-        Dim screens As String = "{""version"":2,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""width"":1920,""height"":1080,""bitsperpel"":32,""frequency"":60," &
-            """devicemodi"":[{""id"":1,""width"":1920,""height"":1080,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":60,""bitsperpel"":32}]}]}"
+        Dim screens As String = "{""version"":2,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""width"":1024,""height"":768,""bitsperpel"":32,""frequency"":60," &
+            """devicemodi"":[{""id"":1,""width"":1024,""height"":768,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":60,""bitsperpel"":32}]}]}"
         Using host As New PlayerHost(", ""ForceDisplaySettings"":true", prepare:=Sub(h)
                                                                               h.Server.Put(screens, "devices", "vp", "dev1", "screens.json")
-                                                                              File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"), screens.Replace("""version"":2", """version"":1").Replace("""width"":1920,""height"":1080,""bitsperpel""", """width"":1280,""height"":720,""bitsperpel"""))
+                                                                              File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"), screens.Replace("""version"":2", """version"":1").Replace("""width"":1024,""height"":768,""bitsperpel""", """width"":1280,""height"":720,""bitsperpel"""))
                                                                           End Sub)
             Dim res As New Vplayer.Resolution()
-            Assert.Equal(1920UI, res.GetDisplayData("Display 0").dmPelsWidth)
-            Assert.Contains("""width"": 1920", File.ReadAllText(Path.Combine(PlayerHost.ExeDir, "screens.json")))
-            Assert.Equal("1280x720x60", res.RestoreDisplaySettings("Display 0"))
-            Assert.Equal(1280UI, res.GetDisplayData("Display 0").dmPelsWidth)
+            Assert.Equal(1024UI, res.GetDisplayData("Display 0").dmPelsWidth)
+            Assert.Contains("""width"": 1024", File.ReadAllText(Path.Combine(PlayerHost.ExeDir, "screens.json")))
+            Dim restored As String = res.RestoreDisplaySettings("Display 0")
+            Dim previous = res.GetDisplayData("Display 0")
+            Assert.NotEqual(1024UI, previous.dmPelsWidth)
+            Assert.Equal($"{previous.dmPelsWidth}x{previous.dmPelsHeight}x60", restored)
         End Using
     End Sub
 

@@ -10,6 +10,7 @@ Public NotInheritable Class PlayerHost
 
     Public Shared ReadOnly ExeDir As String = AppDomain.CurrentDomain.BaseDirectory
     Public Shared ReadOnly ConfigFile As String = Path.Combine(ExeDir, "config.json")
+    Public Shared ReadOnly ItemReportPath As String = Path.Combine(Directory.GetParent(ExeDir.TrimEnd(Path.DirectorySeparatorChar)).FullName, "player0", "ItemReport")
     Public ReadOnly Server As New CdServer()
     Public Form As Vplayer.VplayerF
     ''' <summary>One UI thread with its message loop serves every test, as Mono's WinForms keeps to one.</summary>
@@ -46,6 +47,7 @@ Public NotInheritable Class PlayerHost
         For Each folder In {"player0", "update"}
             If Directory.Exists(Path.Combine(parent, folder)) Then Directory.Delete(Path.Combine(parent, folder), True)
         Next
+        Directory.CreateDirectory(ItemReportPath)
         If withConfig Then File.WriteAllText(ConfigFile, Config(playerSettings))
         prepare?.Invoke(Me)
         Marshaller.Invoke(Sub()
@@ -53,6 +55,7 @@ Public NotInheritable Class PlayerHost
                               Form.PlayerName = "player0"
                               Form.ConfigFile = ConfigFile
                               Form.cdpoURL = $"http://127.0.0.1:{Server.Port}/initdevice.html"
+                              Form.ItemReportPath = ItemReportPath
                               Form.Show()
                           End Sub)
         WaitFor(Function() Form.CEFSharpInitialized, "the first navigation")
