@@ -180,6 +180,7 @@ Partial Public Class VplayerF
                 ScreenCastDuration = ScreenCastDuration - ScreenCastTimer.Interval
                 DebugWrite("GetScreenCast", "ScreenCastDuration: " & ScreenCastDuration.ToString)
                 If ScreenCastDuration > 0 Then
+                    ScreenCastTimer.Start()
                     Using bm As New Bitmap(Me.Width, Me.Height)
 
                         Using grfx As Graphics = Graphics.FromImage(bm)

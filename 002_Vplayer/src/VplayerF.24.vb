@@ -214,6 +214,8 @@ Partial Public Class VplayerF
                             r.width = b4u.width
                             r.height = b4u.height
                             r.macrotext = b4u.macrotext
+                            r.MainBID = b4u.id
+                            r.popid = b4u.popid
                             ' isPopup is copied only when True, so the new entry keeps the default
                             ' otherwise.
                             If b4u.isPopup Then
@@ -305,12 +307,12 @@ Partial Public Class VplayerF
                                 AddHandler .WebMessageReceived, AddressOf allCB_WebMessageReceived
 
                                 Dim ispop As Boolean = False
-                                ' For a popup, sourceurl holds the id of the opener entry. The
-                                ' popup's url is pushed to the front of the opener's PopUpstack,
-                                ' so the newest comes first.
+                                ' For a popup, popid is the MainBID of the opener entry. The
+                                ' popup's url (its MainBID) is pushed to the front of the opener's
+                                ' PopUpstack, so the newest comes first.
                                 If Not String.IsNullOrEmpty(r.sourceurl) AndAlso r.isPopup Then
                                     ispop = True
-                                    Dim bold As data4url = B4UrlList.Find(Function(x) x.id = r.sourceurl)
+                                    Dim bold As data4url = B4UrlList.Find(Function(x) x.MainBID = r.popid)
                                     If bold IsNot Nothing Then
                                         bold.PopUpstack.Insert(0, r.url)
                                     End If

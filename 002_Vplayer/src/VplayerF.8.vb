@@ -128,13 +128,15 @@ Partial Public Class VplayerF
                     If callingb4u Is Nothing Then callingb4u = GetWV2BU(callingurl)
                     If callingb4u IsNot Nothing Then
 
-                        ' Only entries with usepopup open a window. The new popup reuses the
-                        ' caller's id, position, size and macrotext.
+                        ' Only entries with usepopup open a window. The new popup is an entry of
+                        ' its own (its url as id) whose popid is the caller's MainBID; it reuses
+                        ' the caller's position, size and macrotext.
                         If callingb4u.usepopup Then
                             'New PopUp        
 
                             Dim neupopup As New data4url With {
-                                .id = callingb4u.id,
+                                .id = popurl,
+                                .popid = callingb4u.MainBID,
                                 .url = popurl,
                                 .x = callingb4u.x,
                                 .y = callingb4u.y,

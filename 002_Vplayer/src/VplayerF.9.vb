@@ -236,6 +236,11 @@ Partial Public Class VplayerF
             CheckScreenTimer.Interval = 120000
             CheckScreenTimer.Enabled = False
             AddHandler CheckScreenTimer.Elapsed, AddressOf CheckScreenTimer_tick
+            ' ScreenCastTimer: once a screencast is asked for, every tick sends a frame until
+            ' ScreenCastDuration is used up (GetScreenCast).
+            ScreenCastTimer.AutoReset = True
+            ScreenCastTimer.Interval = 1000
+            AddHandler ScreenCastTimer.Elapsed, Sub() GetScreenCast()
 
             ' Check Updatevp
             Dim c_updateresultfile As String = Path.Combine(UpdateDir, "updatevp_status.txt")

@@ -1,0 +1,149 @@
+Imports System.Globalization
+Imports Microsoft.Web.WebView2.Core
+
+''' <summary>What page scripts do through the host object vi2vp that the player registers.</summary>
+Public Class PageTests
+
+    Private Shared Function Entry(host As PlayerHost, id As String) As Vplayer.data4url
+        Return host.UI(Function() host.Form.B4UrlList.Find(Function(d) d.id = id))
+    End Function
+
+    ''' <summary>Raises the browser's NewWindowRequested as a click on a link to uri in a page at source would.</summary>
+    Private Shared Sub OpenWindow(host As PlayerHost, opener As Vplayer.data4url, uri As String)
+        Dim args = CType(Activator.CreateInstance(GetType(CoreWebView2NewWindowRequestedEventArgs), True), CoreWebView2NewWindowRequestedEventArgs)
+        GetType(CoreWebView2NewWindowRequestedEventArgs).GetField("_Uri", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(args, uri)
+        GetType(CoreWebView2FrameInfo).GetField("_Source", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(args.OriginalSourceFrameInfo, opener.url)
+        Dim handlers = CType(GetType(CoreWebView2).GetField("NewWindowRequestedEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(opener.b4url.CoreWebView2), [Delegate])
+        host.UI(Sub() handlers.DynamicInvoke(opener.b4url.CoreWebView2, args))
+    End Sub
+
+    ''' <summary>P3: no escalation while the page answers the ping; F5 once it stops.</summary>
+    <Fact>
+    Public Sub P3_AliveWatchdogReloadsWhenThePageStopsAnswering()
+        Using host As New PlayerHost(", ""MissingPongCount"":5")
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            host.Form.AliveTimer.Interval = 200
+            host.UI(Sub() host.Form.StartStopAliveQueue("start"))
+            For i As Integer = 1 To 15
+                vi2vp.Pong()
+                Thread.Sleep(100)
+            Next
+            Assert.Equal(0, host.Form.F5C)
+            Assert.True(host.Form.HasIsAlive)
+            PlayerHost.WaitFor(Function() host.Form.F5C = 1, "the reload")
+            host.UI(Sub() host.Form.StartStopAliveQueue("stop"))
+            PlayerHost.WaitFor(Function() If(host.Server.Data("crashreload", "dev1.log"), "").Contains("F5"), "the status")
+        End Using
+    End Sub
+
+    ''' <summary>P10: a window placed by percentages; a link it opens becomes a popup entry of its own that StopPopup4ID and its close button remove.</summary>
+    <Fact>
+    Public Sub P10_EmbeddedWindowAndItsPopups()
+        Using host As New PlayerHost()
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            vi2vp.StartChrome4URL("{""id"":""w1"",""url"":""http://demo.signage.test/w1.html"",""x"":10,""y"":25,""width"":50,""height"":50,""macrotext"":""usecloseiconwithoutback""}")
+            PlayerHost.WaitFor(Function() Entry(host, "w1") IsNot Nothing AndAlso Entry(host, "w1").FrameLoaded, "the window")
+            Dim w1 As Vplayer.data4url = Entry(host, "w1")
+            Assert.Equal("w1", w1.MainBID)
+            Assert.Equal(CInt(host.Form.DisplaysHeight * 25 / 100), host.UI(Function() w1.b4url.Top))
+            Assert.Equal(CInt(host.Form.DisplaysWidth * 10 / 100), host.UI(Function() w1.b4url.Left))
+            Assert.Equal(CInt(host.Form.DisplaysWidth * 50 / 100), host.UI(Function() w1.b4url.Width))
+
+            Const pop As String = "http://demo.signage.test/pop.html"
+            OpenWindow(host, w1, pop)
+            PlayerHost.WaitFor(Function() Entry(host, pop) IsNot Nothing, "the popup")
+            Assert.Equal("w1", Entry(host, pop).popid)
+            Assert.Equal(pop, w1.PopUpstack.Single())
+            host.UI(Sub() host.Form.StopPopup4ID("w1"))
+            Assert.Null(Entry(host, pop))
+            Assert.Empty(w1.PopUpstack)
+
+            OpenWindow(host, w1, pop)
+            PlayerHost.WaitFor(Function() Entry(host, pop) IsNot Nothing, "the popup")
+            Dim close As Button = host.UI(Function() host.Form.BrowserP.Controls.OfType(Of Button).First(Function(b) CStr(b.Tag) = pop))
+            host.UI(Sub() GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(close, {EventArgs.Empty}))
+            Assert.Null(Entry(host, pop))
+            Assert.NotNull(Entry(host, "w1"))
+            vi2vp.KillAllChrome4URL()
+            Assert.Empty(host.UI(Function() host.Form.B4UrlList.ToList()))
+        End Using
+    End Sub
+
+    ''' <summary>P11: a window's macro runs after its page has loaded.</summary>
+    <Fact>
+    Public Sub P11_WindowMacroRunsAfterLoad()
+        Using host As New PlayerHost()
+            host.HostObject("vi2vp").StartChrome4URL("{""id"":""m1"",""url"":""http://demo.signage.test/login.html"",""x"":0,""y"":0,""width"":100,""height"":100,""macrotext"":""fill #user demo\ntrigger #login""}")
+            PlayerHost.WaitFor(Function() Entry(host, "m1") IsNot Nothing AndAlso Entry(host, "m1").FrameLoaded, "the window")
+            Thread.Sleep(500)
+            Assert.DoesNotContain("ExecutePageMacro", host.ErrorLog())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P13_CallsIntoThePageAreExecuted()
+        Using host As New PlayerHost()
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            Assert.Equal("Executed in VI", vi2vp.TriggerActioninVI("a1", "on"))
+            Assert.Equal("Executed in VI", vi2vp.SetVeltatroArtsInVI("{""a"":1}", ""))
+        End Using
+    End Sub
+
+    ''' <summary>P15: a screencast sends a frame per ScreenCastTimer tick until its time is used up.</summary>
+    <Fact>
+    Public Sub P15_ScreencastSendsFramesUntilItsTimeIsUp()
+        Using host As New PlayerHost()
+            host.Form.ScreenCastDuration = 2500
+            host.HostObject("vi2vp").GetScreenCast()
+            Dim shots As String = Path.Combine(host.Server.DataDir, "screenshots", "dev1")
+            PlayerHost.WaitFor(Function() Directory.Exists(shots) AndAlso Directory.GetFiles(shots).Length >= 2, "two frames")
+            Thread.Sleep(2500)
+            Assert.Equal(2, Directory.GetFiles(shots).Length)
+        End Using
+    End Sub
+
+    ''' <summary>The window flags come from macrotext; notusepopup wins over usepopup.</summary>
+    <Fact>
+    Public Sub Rules_WindowFlagsFromMacrotext()
+        Using host As New PlayerHost()
+            host.HostObject("vi2vp").StartChrome4URL("{""id"":""f1"",""url"":""http://demo.signage.test/f1.html"",""x"":0,""y"":0,""width"":10,""height"":10,""macrotext"":""usepopup notusepopup restartonce hideshowwindow""}")
+            PlayerHost.WaitFor(Function() Entry(host, "f1") IsNot Nothing, "the window")
+            Dim f1 = Entry(host, "f1")
+            Assert.False(f1.usepopup)
+            Assert.True(f1.restartonce)
+            Assert.True(f1.hideshowwindow)
+            Assert.False(f1.closepopup)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Rules_QuerySelectors()
+        Using host As New PlayerHost()
+            Dim selector = Function(field As String) CStr(GetType(Vplayer.VplayerF).GetMethod("GetQuerySelector", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(host.Form, {field}))
+            Assert.Equal("document.getElementById('user')", selector("#user"))
+            Assert.Equal("document.getElementsByClassName('btn')[2]", selector(".btn(2)"))
+            Assert.Equal("document.getElementsByName('mail')[0]", selector("$mail"))
+        End Using
+    End Sub
+
+    ''' <summary>addItemReportD adds the time of an item already in the day's file, and appends a new one.</summary>
+    <Fact>
+    Public Sub Rules_ItemReportDMergesByDeviceAndItem()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Using host As New PlayerHost()
+                Dim vi2vp As Object = host.HostObject("vi2vp")
+                Const item As String = "{""itemid"":""11111111-1111-1111-1111-111111111111"",""deviceid"":""22222222-2222-2222-2222-222222222222"",""tts"":5,""itemtitle"":""A""}"
+                vi2vp.addItemReportD("[" & item & "]")
+                vi2vp.addItemReportD("[" & item & "," & item.Replace("1111-111111111111", "1111-999999999999") & "]")
+                Dim report = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("d") & "_D.json")))
+                Assert.Equal(2, report.Count)
+                Assert.Equal(10, CInt(report(0)("dtime")))
+                Assert.Equal(5, CInt(report(1)("dtime")))
+            End Using
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+End Class
