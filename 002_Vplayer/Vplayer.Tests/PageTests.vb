@@ -86,6 +86,8 @@ Public Class PageTests
             Dim vi2vp As Object = host.HostObject("vi2vp")
             Assert.Equal("Executed in VI", vi2vp.TriggerActioninVI("a1", "on"))
             Assert.Equal("Executed in VI", vi2vp.SetVeltatroArtsInVI("{""a"":1}", ""))
+            PlayerHost.WaitFor(Function() host.PageScripts().Contains("VeltatroArtsFromVP('{""a"":1}','false');"), "the page call")
+            Assert.Contains("ActionTrigger('a1','on');", host.PageScripts())
         End Using
     End Sub
 

@@ -48,6 +48,7 @@ Public NotInheritable Class PlayerHost
             If Directory.Exists(Path.Combine(parent, folder)) Then Directory.Delete(Path.Combine(parent, folder), True)
         Next
         Directory.CreateDirectory(ItemReportPath)
+        Directory.SetCurrentDirectory(ExeDir)
         If withConfig Then File.WriteAllText(ConfigFile, Config(playerSettings))
         prepare?.Invoke(Me)
         Marshaller.Invoke(Sub()
@@ -106,6 +107,14 @@ Public NotInheritable Class PlayerHost
     Public Function HostObject(name As String) As Object
         Dim objects = GetType(Microsoft.Web.WebView2.Core.CoreWebView2).GetField("HostObjects", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form.chromeBrowser.CoreWebView2)
         Return CType(objects, Dictionary(Of String, Object))(name)
+    End Function
+
+    ''' <summary>The scripts the player has sent to its main page so far.</summary>
+    Public Function PageScripts() As String()
+        Dim scripts = CType(GetType(Microsoft.Web.WebView2.WinForms.WebView2).GetField("Scripts", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form.chromeBrowser), List(Of String))
+        SyncLock scripts
+            Return scripts.ToArray()
+        End SyncLock
     End Function
 
     Public Function ErrorLog() As String

@@ -88,6 +88,15 @@ Public Class SerComm
                 _serialPort.Handshake = Me.SetPortHandshake(sc.Handshake)
                 _serialPort.ReadTimeout = 500
                 _serialPort.WriteTimeout = 500
+                ' ReadLine ends a received line at ReceiveEOL.
+                Select Case If(sc.ReceiveEOL, "").ToLower
+                    Case "cr+lf"
+                        _serialPort.NewLine = vbCrLf
+                    Case "cr"
+                        _serialPort.NewLine = vbCr
+                    Case "lf"
+                        _serialPort.NewLine = vbLf
+                End Select
 
                 AllCommands = sc.commands
 
@@ -174,6 +183,18 @@ Public Class SerComm
             AddHandler _serialPort.DataReceived, AddressOf DataReceivedHandler
             If Not _serialPort.IsOpen Then
                 _serialPort.Open()
+            End If
+            ' Mono's SerialPort raises no DataReceived: there a reader polls the port instead.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                Task.Run(Async Function()
+                             While _serialPort.IsOpen
+                                 If _serialPort.BytesToRead > 0 Then
+                                     DataReceivedHandler(_serialPort, Nothing)
+                                 Else
+                                     Await Task.Delay(50)
+                                 End If
+                             End While
+                         End Function)
             End If
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
@@ -653,7 +674,7 @@ Public Class SerComm
                 End If
 
                 ' A SendEOL value other than cr+lf, cr or lf adds no line ending.
-                Select Case _sp.SendEOL.ToLower
+                Select Case If(_sp.SendEOL, "").ToLower
                     Case "cr+lf"
                         outMessage &= vbCrLf
                     Case "cr"

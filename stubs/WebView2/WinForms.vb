@@ -53,7 +53,13 @@ Namespace Microsoft.Web.WebView2.WinForms
             _CoreWebView2?.Stop()
         End Sub
 
+        ''' <summary>The scripts the player asked this control to run, in order (none is run).</summary>
+        Private ReadOnly Scripts As New List(Of String)
+
         Public Function ExecuteScriptAsync(script As String) As Task(Of String)
+            SyncLock Scripts
+                Scripts.Add(script)
+            End SyncLock
             Return Task.FromResult("null")
         End Function
 
