@@ -110,6 +110,19 @@ Public Class ServerTests
         End Using
     End Sub
 
+    ''' <summary>P20: the start after a player update tells the admins the watcher's result and then drops the status file.</summary>
+    <Fact>
+    Public Sub P20_NextStartReportsUpdateResultToAdmins()
+        Dim status As String = Path.Combine(Directory.GetParent(PlayerHost.ExeDir.TrimEnd(Path.DirectorySeparatorChar)).FullName, "update", "updatevp_status.txt")
+        Using host As New PlayerHost(prepare:=Sub(h)
+                                                  Directory.CreateDirectory(Path.GetDirectoryName(status))
+                                                  File.WriteAllText(status, "true")
+                                              End Sub)
+            Assert.Contains("dev1: cosPlayer Update erfolgreich", host.Server.Data("admins", "messages.log"))
+            Assert.False(File.Exists(status))
+        End Using
+    End Sub
+
     ''' <summary>P22: the ActionServer gets the page's arts request, the WebSocket state and the player's IP.</summary>
     <Fact>
     Public Sub P22_ActionServerIsToldStateAndAddress()
