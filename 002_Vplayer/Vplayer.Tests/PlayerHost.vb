@@ -78,14 +78,18 @@ Public NotInheritable Class PlayerHost
         Form.Invoke(a)
     End Sub
 
+    Private Function KeyDown(key As Keys) As Action
+        Return Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.chromeBrowser, {New KeyEventArgs(key)})
+    End Function
+
     ''' <summary>A key pressed in the browser, where the player listens for its keys.</summary>
     Public Sub Press(key As Keys)
-        UI(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.chromeBrowser, {New KeyEventArgs(key)}))
+        UI(KeyDown(key))
     End Sub
 
     ''' <summary>Presses key without waiting for it and hands back the modal dialog it opens.</summary>
     Public Function PressForDialog(key As Keys) As Form
-        Marshaller.BeginInvoke(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.chromeBrowser, {New KeyEventArgs(key)}))
+        Marshaller.BeginInvoke(KeyDown(key))
         Dim dialog As Form = Nothing
         WaitFor(Function()
                     dialog = CType(Marshaller.Invoke(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f IsNot Form AndAlso f.Visible)), Form)

@@ -110,8 +110,7 @@ Public Class WindowTests
     ''' <summary>ReadConfigFile: the device name is read up to the next parameter; entries of clas are trimmed.</summary>
     <Fact>
     Public Sub Rules_ConfigDeviceNameAndTrimmedArguments()
-        Using host As New PlayerHost(", ""clas"":[{""parameter"":"" --lang "",""value"":"" de ""}]",
-                                     prepare:=Sub(h) File.WriteAllText(PlayerHost.ConfigFile, h.Config(", ""clas"":[{""parameter"":"" --lang "",""value"":"" de ""}]").Replace("deviceid=dev1", "devicename=screen1&cursor=true")))
+        Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(PlayerHost.ConfigFile, h.Config(", ""clas"":[{""parameter"":"" --lang "",""value"":"" de ""}]").Replace("deviceid=dev1", "devicename=screen1&cursor=true")))
             Assert.Equal("screen1", host.Form.Devicename)
             Assert.True(String.IsNullOrEmpty(host.Form.did))
             Dim lang = host.Form.Player.clas.Single()
