@@ -36,7 +36,7 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P10: a window placed by percentages; a link it opens becomes a popup entry of its own that StopPopup4ID and its close button remove.</summary>
+    ''' <summary>P10: a window placed by percentages; a link it opens becomes a popup entry of its own that StopPopup4ID and its close button remove; the opener's button then closes the opener.</summary>
     <Fact>
     Public Sub P10_EmbeddedWindowAndItsPopups()
         Using host As New PlayerHost()
@@ -60,10 +60,17 @@ Public Class PageTests
 
             OpenWindow(host, w1, pop)
             PlayerHost.WaitFor(Function() Entry(host, pop) IsNot Nothing, "the popup")
-            Dim close As Button = host.UI(Function() host.Form.BrowserP.Controls.OfType(Of Button).First(Function(b) CStr(b.Tag) = pop))
-            host.UI(Sub() GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(close, {EventArgs.Empty}))
+            Dim closeButton = Function(url As String) host.UI(Function() host.Form.BrowserP.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Name = url))
+            Dim click = Sub(b As Button) host.UI(Sub() GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b, {EventArgs.Empty}))
+            click(closeButton(pop))
             Assert.Null(Entry(host, pop))
-            Assert.NotNull(Entry(host, "w1"))
+            Assert.Empty(w1.PopUpstack)
+            Assert.NotNull(closeButton(w1.url))
+            click(closeButton(w1.url))
+            Assert.Null(Entry(host, "w1"))
+            Assert.Null(closeButton(w1.url))
+            vi2vp.StartChrome4URL("{""id"":""w2"",""url"":""http://demo.signage.test/w2.html"",""x"":0,""y"":0,""width"":10,""height"":10}")
+            PlayerHost.WaitFor(Function() Entry(host, "w2") IsNot Nothing, "the window")
             vi2vp.KillAllChrome4URL()
             Assert.Empty(host.UI(Function() host.Form.B4UrlList.ToList()))
         End Using

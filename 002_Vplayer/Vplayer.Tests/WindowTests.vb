@@ -57,13 +57,14 @@ Public Class WindowTests
         End Using
     End Sub
 
-    ''' <summary>With password.txt, a wrong or empty entry refuses F10 and F11; the right one allows them.</summary>
+    ''' <summary>With password.txt, the prompt opens in its text box; a wrong or empty entry refuses F10 and F11; the right one allows them.</summary>
     <Fact>
     Public Sub P8_PasswordFileGuardsExitAndDeveloperMode()
         Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "password.txt"), "secret"))
             For Each entry In {"nope", ""}
                 Dim prompt As Form = host.PressForDialog(Keys.F11)
                 Assert.IsType(Of Vplayer.PasswordForm)(prompt)
+                Assert.IsType(Of TextBox)(host.UI(Function() prompt.ActiveControl))
                 host.UI(Sub() prompt.Controls.OfType(Of TextBox).Single().Text = entry)
                 PlayerHost.CloseDialog(prompt)
                 PlayerHost.WaitFor(Function() prompt.IsDisposed, "the prompt to close")

@@ -20,6 +20,7 @@ Public Class PasswordForm
         Controls.Add(New Label With {.Text = prompt, .Dock = DockStyle.Top})
         AcceptButton = OKB
         CancelButton = CancelB
+        ActiveControl = PasswordTB
     End Sub
 
     Public ReadOnly Property Password As String

@@ -291,7 +291,8 @@ Partial Public Class VplayerF
                             Dim wvb = Await MakeWV2Browser()
                             With wvb
                                 .Dock = DockStyle.None
-                                .Tag = b4u.id
+                                ' A popup's Tag is its opener's MainBID, which its close button reads.
+                                .Tag = If(r.isPopup, r.popid, b4u.id)
                                 .Top = rep1
                                 .Left = rep2
                                 .Width = repwidth

@@ -105,8 +105,9 @@ Namespace Microsoft.Web.WebView2.Core
         Public Sub [Stop]()
         End Sub
 
-        ''' <summary>Raises NavigationStarting and then NavigationCompleted on the UI thread; Source then holds uri.</summary>
+        ''' <summary>The control's Source holds uri at once; NavigationStarting and then NavigationCompleted are raised on the UI thread, where Source then holds uri.</summary>
         Public Sub Navigate(uri As String)
+            _owner.SetSource(uri)
             Dim run As SendOrPostCallback =
                 Sub(state)
                     _owner.RaiseNavigationStarting(New CoreWebView2NavigationStartingEventArgs(uri))

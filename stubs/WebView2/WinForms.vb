@@ -24,11 +24,10 @@ Namespace Microsoft.Web.WebView2.WinForms
         Public Event NavigationCompleted As EventHandler(Of CoreWebView2NavigationCompletedEventArgs)
         Public Event WebMessageReceived As EventHandler(Of CoreWebView2WebMessageReceivedEventArgs)
 
-        ''' <summary>Setting it navigates there (once CoreWebView2 exists); it then reads back the address.</summary>
+        ''' <summary>Setting it navigates there (once CoreWebView2 exists); it reads back the address last set or navigated to.</summary>
         Public Property Source As Uri
             Get
-                If _CoreWebView2 Is Nothing Then Return _source
-                Return New Uri(_CoreWebView2.Source)
+                Return _source
             End Get
             Set(value As Uri)
                 _source = value
@@ -46,7 +45,7 @@ Namespace Microsoft.Web.WebView2.WinForms
         End Function
 
         Public Sub Reload()
-            _CoreWebView2?.Navigate(_CoreWebView2.Source)
+            If _source IsNot Nothing Then _CoreWebView2?.Navigate(_source.AbsoluteUri)
         End Sub
 
         Public Sub [Stop]()
@@ -62,6 +61,10 @@ Namespace Microsoft.Web.WebView2.WinForms
             End SyncLock
             Return Task.FromResult("null")
         End Function
+
+        Friend Sub SetSource(uri As String)
+            _source = New Uri(uri)
+        End Sub
 
         Friend Sub RaiseNavigationStarting(e As CoreWebView2NavigationStartingEventArgs)
             RaiseEvent NavigationStarting(Me, e)
