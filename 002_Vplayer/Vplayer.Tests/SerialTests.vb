@@ -97,17 +97,20 @@ Public Class SerialTests
         End Using
     End Sub
 
-    ''' <summary>"?" matches any one character; without it the match is exact.</summary>
+    ''' <summary>"?" matches any one character of a line of the pattern's length; without it the match is exact.</summary>
     <Fact>
     Public Sub Rules_ReadCommandMatching()
         Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
             pad.Send("BTX5")
             pad.Send("light")
+            pad.Send("BTN")
+            pad.Send("BTN55")
             pad.Send("BTN9")
             PlayerHost.WaitFor(Function() host.PageScripts().Any(Function(s) s.StartsWith("DataManagement")), "the page event")
             Thread.Sleep(300)
             Assert.Single(host.PageScripts().Where(Function(s) s.StartsWith("DataManagement")))
             Assert.Equal(0, lamp.Port.BytesToRead)
+            Assert.DoesNotContain("UseCommand", host.ErrorLog())
         End Using
     End Sub
 End Class

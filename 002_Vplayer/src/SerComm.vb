@@ -340,11 +340,9 @@ Public Class SerComm
             If ReadCommand.Contains("?") Then
                 Dim inarr As Char() = input.ToCharArray
                 Dim rdarr As Char() = ReadCommand.ToCharArray
-                Dim hasfalse As Boolean = False
-                ' Positions are walked over the length of the input. An input longer than the
-                ' pattern runs past the pattern's end, and that error is logged and treated as no
-                ' match.
-                For i As Integer = 0 To inarr.Length - 1
+                ' Only an input of the pattern's length can match.
+                Dim hasfalse As Boolean = inarr.Length <> rdarr.Length
+                For i As Integer = 0 To Math.Min(inarr.Length, rdarr.Length) - 1
                     If (CStr(rdarr(i))) = "?" Then
 
                     Else
