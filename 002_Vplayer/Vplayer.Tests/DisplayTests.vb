@@ -82,6 +82,23 @@ Public Class DisplayTests
         End Using
     End Sub
 
+    ''' <summary>A stored mode that the adapter refuses is not applied: the display keeps its mode across two starts.</summary>
+    <Fact>
+    Public Sub Rules_RefusedStoredModeKeepsTheCurrentMode()
+        Dim res As New Vplayer.Resolution()
+        Dim screens As String = "{""version"":1,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""modeid"":2," &
+            """devicemodi"":[{""id"":1,""width"":1024,""height"":768,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":75,""bitsperpel"":32}]}]}"
+        For Each start In {1, 2}
+            Using host As New PlayerHost(prepare:=Sub(h)
+                                                      res.ChangeDisplaySettings(New Vplayer.hwscreen With {.name = "Display 0"}, New Vplayer.deviceMode With {.width = 1024, .height = 768, .frequency = 60, .bitsperpel = 32}, True)
+                                                      File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"), screens)
+                                                  End Sub)
+                Assert.Equal(1024UI, res.GetDisplayData("Display 0").dmPelsWidth)
+                screens = File.ReadAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"))
+            End Using
+        Next
+    End Sub
+
     <Fact>
     Public Sub P21_PlayerStateAndOtherPrograms()
         Using host As New PlayerHost()

@@ -568,6 +568,7 @@ Partial Public Class VplayerF
                                                     selScreen.y = orig_dev_data3.dmPosition.y
                                                     selScreen.width = orig_dev_data3.dmPelsWidth
                                                     selScreen.height = orig_dev_data3.dmPelsHeight
+                                                    newmode = Nothing
 
                                                 Else
                                                     'Der in der config aufgeführte Modus ist ein gültiger Modus und kann gesetzt werden.
