@@ -98,7 +98,7 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P15: a screencast sends a frame per ScreenCastTimer tick until its time is used up.</summary>
+    ''' <summary>P15: a screencast sends a frame per ScreenCastTimer tick until its time is used up; the page can then ask for another.</summary>
     <Fact>
     Public Sub P15_ScreencastSendsFramesUntilItsTimeIsUp()
         Using host As New PlayerHost()
@@ -108,6 +108,9 @@ Public Class PageTests
             PlayerHost.WaitFor(Function() Directory.Exists(shots) AndAlso Directory.GetFiles(shots).Length >= 2, "two frames")
             Thread.Sleep(2500)
             Assert.Equal(2, Directory.GetFiles(shots).Length)
+            host.HostObject("vi2vp").GetScreenCast()
+            PlayerHost.WaitFor(Function() Directory.GetFiles(shots).Length >= 4, "frames of a second screencast")
+            host.UI(Sub() host.Form.ScreenCastTimer.Stop())
         End Using
     End Sub
 

@@ -209,9 +209,9 @@ Partial Public Class VplayerF
                         bm.Dispose()
                     End Using
                 Else
-                    ' The timer is disposed, so a later series needs a new timer instance.
+                    ' The series ends with the duration back at its start, so the page can ask again.
                     ScreenCastTimer.Stop()
-                    ScreenCastTimer.Dispose()
+                    ScreenCastDuration = 30000
                 End If
             End If
         Catch ex As Exception
@@ -227,7 +227,7 @@ Partial Public Class VplayerF
             End If
             ' Any error also ends the series.
             ScreenCastTimer.Stop()
-            ScreenCastTimer.Dispose()
+            ScreenCastDuration = 30000
         End Try
     End Sub
 
