@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports Microsoft.Web.WebView2.Core
 
 ''' <summary>What page scripts do through the host object vi2vp that the player registers.</summary>
@@ -141,21 +140,15 @@ Public Class PageTests
     ''' <summary>addItemReportD adds the time of an item already in the day's file, and appends a new one.</summary>
     <Fact>
     Public Sub Rules_ItemReportDMergesByDeviceAndItem()
-        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
-        Try
-            Using host As New PlayerHost()
-                Dim vi2vp As Object = host.HostObject("vi2vp")
-                Const item As String = "{""itemid"":""11111111-1111-1111-1111-111111111111"",""deviceid"":""22222222-2222-2222-2222-222222222222"",""tts"":5,""itemtitle"":""A""}"
-                vi2vp.addItemReportD("[" & item & "]")
-                vi2vp.addItemReportD("[" & item & "," & item.Replace("1111-111111111111", "1111-999999999999") & "]")
-                Dim report = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("d") & "_D.json")))
-                Assert.Equal(2, report.Count)
-                Assert.Equal(10, CInt(report(0)("dtime")))
-                Assert.Equal(5, CInt(report(1)("dtime")))
-            End Using
-        Finally
-            Thread.CurrentThread.CurrentCulture = culture
-        End Try
+        Using host As New PlayerHost()
+            Dim vi2vp As Object = host.HostObject("vi2vp")
+            Const item As String = "{""itemid"":""11111111-1111-1111-1111-111111111111"",""deviceid"":""22222222-2222-2222-2222-222222222222"",""tts"":5,""itemtitle"":""A""}"
+            vi2vp.addItemReportD("[" & item & "]")
+            vi2vp.addItemReportD("[" & item & "," & item.Replace("1111-111111111111", "1111-999999999999") & "]")
+            Dim report = Newtonsoft.Json.Linq.JArray.Parse(File.ReadAllText(Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("dd.MM.yyyy") & "_D.json")))
+            Assert.Equal(2, report.Count)
+            Assert.Equal(10, CInt(report(0)("dtime")))
+            Assert.Equal(5, CInt(report(1)("dtime")))
+        End Using
     End Sub
 End Class

@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.IO.Ports
 
 ''' <summary>Serial devices (SerComm) as the player opens them from serial.json, each on a socat pseudo-terminal pair.</summary>
@@ -66,21 +65,15 @@ Public Class SerialTests
     ''' <summary>A logging command writes its line into the day's ItemReport file.</summary>
     <Fact>
     Public Sub P14_LoggingCommandWritesTheItemReport()
-        Dim culture As CultureInfo = CultureInfo.DefaultThreadCurrentCulture
-        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("de-DE")
-        Try
-            Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
-                Dim report As String = Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("d", New CultureInfo("de-DE")) & "_S.json")
-                pad.Send("LIGHT")
-                PlayerHost.WaitFor(Function() File.Exists(report), "the item report")
-                Dim lines As String() = File.ReadAllLines(report)
-                Assert.Equal("cid,Name,Description,Command,Time,Value", lines(0))
-                Assert.StartsWith("b2,light,,LIGHT,", lines(1))
-                Assert.EndsWith(",on", lines(1))
-            End Using
-        Finally
-            CultureInfo.DefaultThreadCurrentCulture = culture
-        End Try
+        Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
+            Dim report As String = Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("dd.MM.yyyy") & "_S.json")
+            pad.Send("LIGHT")
+            PlayerHost.WaitFor(Function() File.Exists(report), "the item report")
+            Dim lines As String() = File.ReadAllLines(report)
+            Assert.Equal("cid,Name,Description,Command,Time,Value", lines(0))
+            Assert.StartsWith("b2,light,,LIGHT,", lines(1))
+            Assert.EndsWith(",on", lines(1))
+        End Using
     End Sub
 
     ''' <summary>WriteSerialCommand writes to the listed ports: start/end commands, the *52 rule, line ending, hex output.</summary>

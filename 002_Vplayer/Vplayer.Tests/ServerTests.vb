@@ -55,15 +55,15 @@ Public Class ServerTests
     ''' <summary>P17: on the CheckScreenTimer tick, item reports of earlier days go up and are deleted; today's stays.</summary>
     <Fact>
     Public Sub P17_EarlierItemReportsAreUploadedAndDeleted()
-        Dim old As String = Path.Combine(PlayerHost.ItemReportPath, "2026-01-31_items.json")
-        Dim today As String = Path.Combine(PlayerHost.ItemReportPath, Date.Today.ToString("yyyy-MM-dd") & "_items.json")
+        Dim old As String = Path.Combine(PlayerHost.ItemReportPath, "31.01.2026_T.json")
+        Dim today As String = Path.Combine(PlayerHost.ItemReportPath, Date.Today.ToString("dd.MM.yyyy") & "_T.json")
         Using host As New PlayerHost(prepare:=Sub(h)
                                                   File.WriteAllText(old, "[1]")
                                                   File.WriteAllText(today, "[2]")
                                               End Sub)
             host.Form.CheckScreenTimer.Interval = 200
             PlayerHost.WaitFor(Function() Not File.Exists(old), "the upload")
-            Assert.Equal("[1]", Cloud(host, "ItemReport", "2026-01-31_items.json"))
+            Assert.Equal("[1]", Cloud(host, "ItemReport", "31.01.2026_T.json"))
             Assert.True(File.Exists(today))
         End Using
     End Sub
