@@ -235,13 +235,7 @@ showUpdateinProgress:
                 End Using
 
                 ' Extrahieren der Zip-Datei
-                Using archive = System.IO.Compression.ZipFile.OpenRead(tempZipPath)
-                    For Each entry In archive.Entries
-                        Dim entryPath As String = Path.Combine(targetDir, entry.FullName)
-                        Directory.CreateDirectory(Path.GetDirectoryName(entryPath))
-                        If Not String.IsNullOrEmpty(entry.Name) Then System.IO.Compression.ZipFileExtensions.ExtractToFile(entry, entryPath, overwrite)
-                    Next
-                End Using
+                System.IO.Compression.ZipFile.ExtractToDirectory(tempZipPath, targetDir)
 
                 Return True
             Catch ex As Exception
