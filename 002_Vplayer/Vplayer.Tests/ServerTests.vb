@@ -137,7 +137,7 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P23: GetTVID reports the remote-support id; GetMacroString reads the customer's macros.</summary>
+    ''' <summary>P23: GetTVID reports the remote-support id; GetMacroString reads the customer's macros; CheckNetAndURLAsync finds a page that answers.</summary>
     <Fact>
     Public Sub P23_TVIDAndMacros()
         Using host As New PlayerHost(prepare:=Sub(h) h.Server.Put("[{""name"":""login"",""macrotext"":""fill;#user;demo""}]", "InfoData", "cospmacros", "cospmacros.json"))
@@ -146,6 +146,8 @@ Public Class ServerTests
             PlayerHost.WaitFor(Function() Cloud(host, "tvid.txt") IsNot Nothing, "tvid.txt")
             Assert.Contains("File Load Date", Cloud(host, "tvid.txt"))
             Assert.Equal("fill;#user;demo", CType(vi2vp.GetMacroString("login"), Task(Of String)).Result)
+            host.Server.Put("<html></html>", "mis.html")
+            Assert.Contains("""URLReachable"":true", CType(vi2vp.CheckNetAndURLAsync("http://demo.signage.test/mis.html"), Task(Of String)).Result)
         End Using
     End Sub
 End Class

@@ -87,9 +87,9 @@ Module Program
                 reply = D("true")
             Case Else
                 Dim file As String = DataPath(Uri.UnescapeDataString(request.Url.AbsolutePath))
-                If request.HttpMethod = "GET" AndAlso IO.File.Exists(file) Then
+                If (request.HttpMethod = "GET" OrElse request.HttpMethod = "HEAD") AndAlso IO.File.Exists(file) Then
                     Dim bytes As Byte() = IO.File.ReadAllBytes(file)
-                    context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                    If request.HttpMethod = "HEAD" Then context.Response.ContentLength64 = bytes.Length Else context.Response.OutputStream.Write(bytes, 0, bytes.Length)
                     Return
                 End If
         End Select
