@@ -75,13 +75,19 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P11: a window's macro runs after its page has loaded.</summary>
+    ''' <summary>P11: a window's macro runs after its page has loaded; a fill that does not read back its value skips the trigger unless it ignores errors.</summary>
     <Fact>
     Public Sub P11_WindowMacroRunsAfterLoad()
         Using host As New PlayerHost()
-            host.HostObject("vi2vp").StartChrome4URL("{""id"":""m1"",""url"":""http://demo.signage.test/login.html"",""x"":0,""y"":0,""width"":100,""height"":100,""macrotext"":""fill #user demo\ntrigger #login""}")
-            PlayerHost.WaitFor(Function() Entry(host, "m1") IsNot Nothing AndAlso Entry(host, "m1").FrameLoaded, "the window")
-            Thread.Sleep(500)
+            For Each macro In {"m1|fill #user demo", "m2|IgnoreError fill #user demo"}
+                Dim id As String = macro.Split("|"c)(0)
+                host.HostObject("vi2vp").StartChrome4URL($"{{""id"":""{id}"",""url"":""http://demo.signage.test/{id}.html"",""x"":0,""y"":0,""width"":100,""height"":100,""macrotext"":""{macro.Split("|"c)(1)}\ntrigger #login""}}")
+                PlayerHost.WaitFor(Function() Entry(host, id) IsNot Nothing AndAlso host.PageScripts(Entry(host, id).b4url.CoreWebView2).Any(Function(s) s.Contains("insertText', false, ""demo"")")), "the fill")
+            Next
+            Dim sent = Function(id As String) String.Join("|", host.PageScripts(Entry(host, id).b4url.CoreWebView2))
+            Assert.Contains("var fieldname = document.getElementById('user');", sent("m1"))
+            Assert.DoesNotContain("'login'", sent("m1"))
+            Assert.Matches("insertText', false, ""demo""\).*document\.getElementById\('login'\)\.click\(\)", sent("m2").Replace(vbLf, " ").Replace(vbCr, " "))
             Assert.DoesNotContain("ExecutePageMacro", host.ErrorLog())
         End Using
     End Sub

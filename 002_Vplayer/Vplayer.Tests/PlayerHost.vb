@@ -113,9 +113,10 @@ Public NotInheritable Class PlayerHost
         Return CType(objects, Dictionary(Of String, Object))(name)
     End Function
 
-    ''' <summary>The scripts the player has sent to its main page so far.</summary>
-    Public Function PageScripts() As String()
-        Dim scripts = CType(GetType(Microsoft.Web.WebView2.WinForms.WebView2).GetField("Scripts", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Form.chromeBrowser), List(Of String))
+    ''' <summary>The scripts the player has sent so far to its main page, or to the given CoreWebView2 (or frame).</summary>
+    Public Function PageScripts(Optional page As Object = Nothing) As String()
+        page = If(page, Form.chromeBrowser)
+        Dim scripts = CType(page.GetType().GetField("Scripts", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(page), List(Of String))
         SyncLock scripts
             Return scripts.ToArray()
         End SyncLock

@@ -74,6 +74,8 @@ Namespace Microsoft.Web.WebView2.Core
         Private ReadOnly _context As SynchronizationContext
         ''' <summary>What AddHostObjectToScript was given, by name, as a page would reach it.</summary>
         Private ReadOnly HostObjects As New Dictionary(Of String, Object)
+        ''' <summary>The scripts the player asked this page to run, in order (none is run).</summary>
+        Private ReadOnly Scripts As New List(Of String)
 
         Friend Sub New(owner As WinForms.WebView2)
             _owner = owner
@@ -92,10 +94,14 @@ Namespace Microsoft.Web.WebView2.Core
         End Sub
 
         Public Function ExecuteScriptAsync(javaScript As String) As Task(Of String)
+            SyncLock Scripts
+                Scripts.Add(javaScript)
+            End SyncLock
             Return Task.FromResult("null")
         End Function
 
         Public Function ExecuteScriptWithResultAsync(javaScript As String) As Task(Of CoreWebView2ExecuteScriptResult)
+            ExecuteScriptAsync(javaScript)
             Return Task.FromResult(New CoreWebView2ExecuteScriptResult())
         End Function
 
@@ -138,7 +144,13 @@ Namespace Microsoft.Web.WebView2.Core
             Return 0
         End Function
 
+        ''' <summary>The scripts the player asked this frame to run, in order (none is run).</summary>
+        Private ReadOnly Scripts As New List(Of String)
+
         Public Function ExecuteScriptAsync(javaScript As String) As Task(Of String)
+            SyncLock Scripts
+                Scripts.Add(javaScript)
+            End SyncLock
             Return Task.FromResult("null")
         End Function
     End Class
