@@ -716,9 +716,9 @@ Public Class SerComm
     Public Sub addItemReportS(command As scomm.Command)
         Try
             Dim FilePath As String = MyVplayer.ItemReportPath
-            ' One file is used per day. Its name is today's date as dd.MM.yyyy, whatever the
-            ' culture, followed by "_S.json".
-            Dim finalFilePath As String = Path.Combine(FilePath, $"{DateTime.Now.Date.ToString("dd.MM.yyyy")}_S.json")
+            ' One file is used per day. Its name is today's date in ItemReportDateFormat,
+            ' whatever the culture, followed by "_S.json".
+            Dim finalFilePath As String = Path.Combine(FilePath, $"{DateTime.Now.Date.ToString(VplayerF.ItemReportDateFormat)}_S.json")
             ' The first write of the day adds a header row. Each line holds the fields joined by
             ' commas as they are.
             If File.Exists(finalFilePath) Then

@@ -211,7 +211,7 @@ Partial Public Class VplayerF
                 Else
                     ' The series ends with the duration back at its start, so the page can ask again.
                     ScreenCastTimer.Stop()
-                    ScreenCastDuration = 30000
+                    ScreenCastDuration = ScreenCastStartDuration
                 End If
             End If
         Catch ex As Exception
@@ -227,7 +227,7 @@ Partial Public Class VplayerF
             End If
             ' Any error also ends the series.
             ScreenCastTimer.Stop()
-            ScreenCastDuration = 30000
+            ScreenCastDuration = ScreenCastStartDuration
         End Try
     End Sub
 

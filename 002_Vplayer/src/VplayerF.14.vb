@@ -172,7 +172,7 @@ Partial Public Class VplayerF
                         Dim fileDateStr As String = IO.Path.GetFileName(StrFile).Substring(0, IO.Path.GetFileName(StrFile).IndexOf("_"))
                         Dim fileDate As DateTime
 
-                        If DateTime.TryParseExact(fileDateStr, "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, fileDate) Then
+                        If DateTime.TryParseExact(fileDateStr, ItemReportDateFormat, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, fileDate) Then
 
                             ' Files dated today or later are left for a later run.
                             If fileDate < DateTime.Now.Date Then

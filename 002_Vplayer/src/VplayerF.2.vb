@@ -49,7 +49,8 @@ Partial Public Class VplayerF
     Public ScreenState As Boolean = True
     Public CheckScreenTimer As New System.Timers.Timer
     Public ScreenCastTimer As New System.Timers.Timer()
-    Public ScreenCastDuration As Integer = 30000
+    Public Const ScreenCastStartDuration As Integer = 30000
+    Public ScreenCastDuration As Integer = ScreenCastStartDuration
 
     Public IpAddrList As New List(Of ipaddr)()
 

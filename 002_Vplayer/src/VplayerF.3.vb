@@ -94,7 +94,7 @@ Partial Public Class VplayerF
         Try
             Dim ir As List(Of IRJSON) = JsonConvert.DeserializeObject(Of List(Of IRJSON))(parameter)
             If ir IsNot Nothing AndAlso ir.Count > 0 Then
-                Dim fileName As String = System.IO.Path.Combine(ItemReportPath, $"{Date.Now.Date.ToString("dd.MM.yyyy")}_T.json")
+                Dim fileName As String = System.IO.Path.Combine(ItemReportPath, $"{Date.Now.Date.ToString(ItemReportDateFormat)}_T.json")
                 Dim liste As New List(Of ItemReportT)
                 Dim settings As New JsonSerializerSettings
                 settings.NullValueHandling = NullValueHandling.Include
@@ -132,7 +132,7 @@ Partial Public Class VplayerF
         Try
             Dim ir As List(Of IRJSON) = JsonConvert.DeserializeObject(Of List(Of IRJSON))(parameter)
             If ir IsNot Nothing AndAlso ir.Count > 0 Then
-                Dim fileName As String = System.IO.Path.Combine(ItemReportPath, $"{Date.Now.Date.ToString("dd.MM.yyyy")}_D.json")
+                Dim fileName As String = System.IO.Path.Combine(ItemReportPath, $"{Date.Now.Date.ToString(ItemReportDateFormat)}_D.json")
                 Dim liste As New List(Of ItemReportD)
                 Dim settings As New JsonSerializerSettings
                 settings.NullValueHandling = NullValueHandling.Include

@@ -56,6 +56,8 @@ Partial Public Class VplayerF
     Public playerVersion As String
 
     Public ItemReportPath As String
+    ''' <summary>The date that names a day's item-report files, whatever the culture.</summary>
+    Public Const ItemReportDateFormat As String = "dd.MM.yyyy"
     Public IpAddrFile As String
     Public PlayerMainWinTitle As String
     Public DisplaysWidth As Integer
