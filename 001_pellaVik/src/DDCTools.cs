@@ -26,6 +26,8 @@ namespace pellaVik
         private static extern bool CapabilitiesRequestAndCapabilitiesReply(IntPtr hMonitor, StringBuilder output, uint length);
         [DllImport("dxva2.dll", SetLastError = true)]
         private static extern bool SetVCPFeature(IntPtr hMonitor, char code, uint val);
+        [DllImport("dxva2.dll", SetLastError = true)]
+        private static extern bool DestroyPhysicalMonitors(uint dwPhysicalMonitorArraySize, PHYSICAL_MONITOR[] pPhysicalMonitorArray);
         [DllImport("user32.dll", CharSet = CharSet.Auto)]
         private static extern bool GetMonitorInfo(HandleRef hmonitor, [In, Out] MonitorInfoEx info);
         [DllImport("user32", SetLastError = true)]
@@ -133,15 +135,22 @@ namespace pellaVik
                     }
                 }
             }
+            finally
+            {
+                // The handles are released on every path once the call is done.
+                if (pPhysicalMonitorArray != null)
+                    DestroyPhysicalMonitors((uint)pPhysicalMonitorArray.Length, pPhysicalMonitorArray);
+            }
             return "";
         }
 
         public bool SetDDCFeature(MonitorInfo monitorInfo, string code, uint val)
         {
             bool retval = false;
+            PHYSICAL_MONITOR[] pPhysicalMonitorArray = null;
             try
             {
-                PHYSICAL_MONITOR[] pPhysicalMonitorArray = GetPhysicalMonitors(monitorInfo.Desktop);
+                pPhysicalMonitorArray = GetPhysicalMonitors(monitorInfo.Desktop);
                 if (pPhysicalMonitorArray != null)
                 {
                     // The code is parsed as hex with no prefix, e.g. "10" gives 16. Text that is
@@ -166,15 +175,22 @@ namespace pellaVik
                     }
                 }
             }
+            finally
+            {
+                // The handles are released on every path once the call is done.
+                if (pPhysicalMonitorArray != null)
+                    DestroyPhysicalMonitors((uint)pPhysicalMonitorArray.Length, pPhysicalMonitorArray);
+            }
             return retval;
         }
 
         public bool IsDDCFeatureSupported(MonitorInfo monitorInfo, string code)
         {
             bool retval = false;
+            PHYSICAL_MONITOR[] pPhysicalMonitorArray = null;
             try
             {
-                PHYSICAL_MONITOR[] pPhysicalMonitorArray = GetPhysicalMonitors(monitorInfo.Desktop);
+                pPhysicalMonitorArray = GetPhysicalMonitors(monitorInfo.Desktop);
                 if (pPhysicalMonitorArray != null)
                 {
                     char nCode = (char)int.Parse(code, System.Globalization.NumberStyles.HexNumber);
@@ -204,6 +220,12 @@ namespace pellaVik
                         WriteError(String.Format("IsDDCFeatureSupported: Fehlermeldung: {0}", ex.Message));
                     }
                 }
+            }
+            finally
+            {
+                // The handles are released on every path once the call is done.
+                if (pPhysicalMonitorArray != null)
+                    DestroyPhysicalMonitors((uint)pPhysicalMonitorArray.Length, pPhysicalMonitorArray);
             }
             return retval;
         }

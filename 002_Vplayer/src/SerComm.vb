@@ -208,8 +208,9 @@ Public Class SerComm
     End Sub
 
     ''' <summary>
-    ''' This runs on a SerialPort worker thread, not on the UI thread. Each event reads one line and
-    ''' tests it against every command, so one line can trigger several commands.
+    ''' This runs on a SerialPort worker thread, not on the UI thread. Each line read is tested
+    ''' against every command, so one line can trigger several commands; lines that arrived with it
+    ''' are read and tested after it.
     ''' </summary>
     Private Sub DataReceivedHandler(sender As Object, e As SerialDataReceivedEventArgs)
         Try
@@ -316,6 +317,8 @@ Public Class SerComm
                     End If
                 Next
 
+                ' One event can bring several lines; the next complete one is handled the same way.
+                If _serialPort.BytesToRead > 0 Then DataReceivedHandler(sender, e)
             End If
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
@@ -379,6 +382,9 @@ Public Class SerComm
                 _serialPort.Close()
             End If
             RemoveHandler _serialPort.DataReceived, AddressOf DataReceivedHandler
+            LogTimer.Stop()
+            RemoveHandler LogTimer.Elapsed, AddressOf LogTimer_tick
+            LogTimer.Dispose()
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If ex.InnerException IsNot Nothing Then
@@ -709,7 +715,7 @@ Public Class SerComm
             End If
 
         Catch e As TimeoutException
-
+            MyVplayer.WriteError($"{GetCaller("Write2Port")}: Fehlermeldung: {e.Message}")
         End Try
     End Sub
 
@@ -720,16 +726,18 @@ Public Class SerComm
             ' whatever the culture, followed by "_S.json".
             Dim finalFilePath As String = Path.Combine(FilePath, $"{DateTime.Now.Date.ToString(VplayerF.ItemReportDateFormat)}_S.json")
             ' The first write of the day adds a header row. Each line holds the fields joined by
-            ' commas as they are.
-            If File.Exists(finalFilePath) Then
-                Dim lines() As String = {String.Format("{0},{1},{2},{3},{4},{5}", command.cid, command.Name, command.Description, command.ReadCommand, DateTime.Now.ToString(), command.logvalue)}
+            ' commas as they are. One writer at a time, so two matches cannot collide on the file.
+            SyncLock GetType(SerComm)
+                If File.Exists(finalFilePath) Then
+                    Dim lines() As String = {String.Format("{0},{1},{2},{3},{4},{5}", command.cid, command.Name, command.Description, command.ReadCommand, DateTime.Now.ToString(), command.logvalue)}
 
 
-                File.AppendAllLines(finalFilePath, lines)
-            Else
-                Dim lines() As String = {String.Format("cid,Name,Description,Command,Time,Value"), String.Format("{0},{1},{2},{3},{4},{5}", command.cid, command.Name, command.Description, command.ReadCommand, DateTime.Now.ToString(), command.logvalue)}
-                File.AppendAllLines(finalFilePath, lines)
-            End If
+                    File.AppendAllLines(finalFilePath, lines)
+                Else
+                    Dim lines() As String = {String.Format("cid,Name,Description,Command,Time,Value"), String.Format("{0},{1},{2},{3},{4},{5}", command.cid, command.Name, command.Description, command.ReadCommand, DateTime.Now.ToString(), command.logvalue)}
+                    File.AppendAllLines(finalFilePath, lines)
+                End If
+            End SyncLock
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If ex.InnerException IsNot Nothing Then

@@ -213,15 +213,17 @@ Public Class Resolution
                 If xyHasChanged Then
                     newSettings.dmPosition.x = theHWScreen.x
                     newSettings.dmPosition.y = theHWScreen.y
-                    newSettings.dmFields = DEVMODE_Flags.DM_POSITION
+                    newSettings.dmFields = newSettings.dmFields Or DEVMODE_Flags.DM_POSITION
                 End If
 
                 ' A zero width means getDMbySpecs found no mode matching the request, so no
-                ' change call is made.
+                ' change call is made and BadMode is returned.
                 If newSettings.dmPelsWidth > 0 Then
                     ' CDS_UPDATEREGISTRY applies the mode now and also stores it in the
                     ' registry, so it persists.
                     functionReturnValue = ChangeDisplaySettingsEx(DisplNameA, newSettings, IntPtr.Zero, ChangeDisplaySettingsFlags.CDS_UPDATEREGISTRY, IntPtr.Zero)
+                Else
+                    functionReturnValue = DISP_CHANGE.BadMode
                 End If
             Else       'prevent unneeded resolution changes
                 ' The API is not called when width, height, frequency, depth, flags,
@@ -332,9 +334,9 @@ Public Class Resolution
         Dim by() As Byte = Nothing
 
         Try
-            ' A Nothing string makes GetBytes throw; the error is logged and Nothing is
-            ' returned.
-            by = System.Text.Encoding.UTF8.GetBytes(str)
+            ' The native functions read the name up to a terminating zero, which is added
+            ' here. A Nothing string throws; the error is logged and Nothing is returned.
+            by = System.Text.Encoding.UTF8.GetBytes(str.PadRight(str.Length + 1, ChrW(0)))
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If Not IsNothing(ex.InnerException) Then

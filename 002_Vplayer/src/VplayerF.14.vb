@@ -134,6 +134,12 @@ Partial Public Class VplayerF
 
                     End If
 
+                Finally
+
+                    ' The Using above holds only the empty message made first; the response of
+                    ' the post is released here.
+                    httpresult.Dispose()
+
                 End Try
 
             End Using
@@ -304,6 +310,12 @@ Partial Public Class VplayerF
                         End If
 
                     End If
+
+                Finally
+
+                    ' The client and response of a file whose upload threw are released here.
+                    httpresult.Dispose()
+                    client.Dispose()
 
                 End Try
 

@@ -23,12 +23,15 @@ Partial Public Class VplayerF
                 Dim url As String = $"{CustomerUrl}/devices/vp/{did}/config.json"
 
                 Dim ConfigJSON As String = ""
+                Dim cloudUnreadable As Boolean = False
                 Try
                     ConfigJSON = Await client.GetStringAsync(url).ConfigureAwait(False)
 
 
                 Catch ex As Exception
-
+                    ' Only a missing file (404) means the cloud has no config; after any other
+                    ' error the local config is not marked for upload.
+                    cloudUnreadable = Not ex.Message.Contains("404")
                 End Try
 
                 Dim newconfig = CType(Nothing, ConfigData)
@@ -54,7 +57,7 @@ Partial Public Class VplayerF
                     End If
                 Else
                     downloadit = False
-                    UploadConfigJSON = True
+                    UploadConfigJSON = Not cloudUnreadable
                 End If
 
                 If downloadit = True Then
@@ -226,16 +229,25 @@ cosWatcher:
                         Dim url As String = $"{CustomerUrl}/devices/vp/{did}/serial.json"
 
                         Dim ConfigJSON As String = ""
+                        Dim cloudUnreadable As Boolean = False
 
                         Try
                             ConfigJSON = Await client.GetStringAsync(url).ConfigureAwait(False)
                         Catch ex As Exception
-
+                            ' Only a missing file (404) means the cloud has no serial.json; after
+                            ' any other error the local file is used but not uploaded.
+                            cloudUnreadable = Not ex.Message.Contains("404")
                         End Try
 
                         Dim sf As SerialFile = Nothing
                         If String.IsNullOrEmpty(ConfigJSON) = False Then
-                            sf = JsonConvert.DeserializeObject(Of SerialFile)(ConfigJSON)
+                            ' A cloud file that is not valid JSON counts as none, so the local
+                            ' file is still used.
+                            Try
+                                sf = JsonConvert.DeserializeObject(Of SerialFile)(ConfigJSON)
+                            Catch ex As Exception
+                                WriteError($"CheckStartSerial: serial.json der Cloud ist ungültig: {ex.Message}")
+                            End Try
                             If sf IsNot Nothing Then
                                 isinital = True
                                 If sfExist = True Then
@@ -329,7 +341,7 @@ cosWatcher:
                             End If
                         Else
                             If sfExist = True Then
-                                If down = True Then
+                                If down = True AndAlso Not cloudUnreadable Then
 
                                     Await UploadConfig_Serial(sfile)
 

@@ -57,14 +57,15 @@ Partial Public Class VplayerF
 
 
                 Dim SliderUrl = $"{CustomerUrl}/devices/vp/{did}/closepopup.json"
+                Dim cloudUnreadable As Boolean = False
                 Try
-                    ' A failed download leaves CloudString empty, which is handled the same as
-                    ' having no cloud file, so the local copy is uploaded. Because of
-                    ' ConfigureAwait(False), the code after this line may not run on the UI
-                    ' thread.
+                    ' A missing cloud file (404) leaves CloudString empty, so the local copy is
+                    ' uploaded. After any other error the local copy is used but not uploaded.
+                    ' Because of ConfigureAwait(False), the code after this line may not run on
+                    ' the UI thread.
                     CloudString = Await HttpClient.GetStringAsync(SliderUrl).ConfigureAwait(False)
                 Catch ex As Exception
-
+                    cloudUnreadable = Not ex.Message.Contains("404")
                 End Try
 
 
@@ -72,7 +73,13 @@ Partial Public Class VplayerF
                 ' downloaded, with local 5 and cloud 3 the local file is uploaded, and when they
                 ' are equal nothing is transferred.
                 If Not String.IsNullOrEmpty(CloudString) Then
-                    ClosePopupCloudData = JsonConvert.DeserializeObject(Of closePopupData)(CloudString)
+                    ' A cloud file that is not valid JSON counts as none, so the local copy is
+                    ' still applied.
+                    Try
+                        ClosePopupCloudData = JsonConvert.DeserializeObject(Of closePopupData)(CloudString)
+                    Catch ex As Exception
+                        WriteError($"CheckClosePopupVersion: closepopup.json der Cloud ist ungültig: {ex.Message}")
+                    End Try
 
                     If ClosePopupCloudData IsNot Nothing Then
                         HasCloudProperty = True
@@ -98,7 +105,7 @@ Partial Public Class VplayerF
                         UpdateMainJson = False
                     End If
                 Else
-                    UploadConfig = True
+                    UploadConfig = Not cloudUnreadable
                     UpdateMainJson = False
                 End If
 
@@ -151,8 +158,8 @@ Partial Public Class VplayerF
                     End If
                 Else
                     If HasClosePopupConfig Then
-                        ' UploadConfig is True here only when the cloud text was empty or parsed
-                        ' to Nothing.
+                        ' UploadConfig is True here only when the cloud has no file (404) or its
+                        ' text parsed to Nothing.
                         If UploadConfig Then    'hat noch keine closepopupq.json in der Cloud sehr unwahrscheinlich
 
 

@@ -749,7 +749,7 @@ Partial Public Class VplayerF
                 ' Serialisierung des Objekts in einen JSON-String
                 cloudConfig = JsonConvert.SerializeObject(confNew, settings)
 
-                Dim Backupdatei As String = $"{ScreensFile}_{Date.Today.ToString("yyyy-MM-dd-HH-mm-ss")}"
+                Dim Backupdatei As String = $"{ScreensFile}_{Date.Now.ToString("yyyy-MM-dd-HH-mm-ss")}"
                 ' Order matters here. The dated copy is taken first. The old ".save" is deleted
                 ' next, because File.Move without an overwrite argument throws if the target
                 ' exists. Then the current file becomes ".save" and the new one is written. If the

@@ -18,10 +18,10 @@ Partial Public Class VplayerF
     Public Async Function StopBrowser() As Task
         Try
             ' Off the UI thread, the method re-enters itself through Invoke so the controls are
-            ' removed and disposed on the thread that owns them.
+            ' removed and disposed on the thread that owns them, and awaits the task it returns.
             If InvokeRequired Then
                 Dim d As New StopBrowserDelegate(AddressOf StopBrowser)
-                Invoke(d)
+                Await CType(Invoke(d), Task)
             Else
                 SetActicate("false")
                 ' Awaiting the delay returns control to the message loop; the rest of the method
@@ -71,7 +71,7 @@ Partial Public Class VplayerF
             ' Same marshalling as StopBrowser.
             If InvokeRequired Then
                 Dim d As New StopCEFDelegate(AddressOf StopCEF)
-                Invoke(d)
+                Await CType(Invoke(d), Task)
             Else
                 DebugWrite("StopCEF", "gestartet...")
                 Await StopBrowser()

@@ -154,10 +154,10 @@ Partial Public Class VplayerF
                             If Me.Player.UseWinFullScreen Then
                                 If WorkScreens.Count = 1 Then
                                     ' Entries are looked up first by name and then by
-                                    ' DisplayName, using the same key cut from the DeviceName.
-                                    Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(0).DeviceName.Substring(WorkScreens(0).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                    ' DisplayName, both holding the screen's DeviceName.
+                                    Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(0).DeviceName)
                                     If theLSOScreen1 Is Nothing Then
-                                        theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(0).DeviceName.Substring(WorkScreens(0).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                        theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(0).DeviceName)
                                     End If
                                     Dim theWinScreen = WorkScreens.FirstOrDefault
                                     ' For the primary screen the form is simply maximized, and
@@ -276,9 +276,9 @@ Partial Public Class VplayerF
                                     For i As Integer = 0 To WorkScreens.Count - 1
 
                                         ' find screen in sclscreens
-                                        Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(i).DeviceName.Substring(WorkScreens(i).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                        Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(i).DeviceName)
                                         If theLSOScreen1 Is Nothing Then
-                                            theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(i).DeviceName.Substring(WorkScreens(i).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                            theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(i).DeviceName)
                                         End If
 
                                         'read real screen data
@@ -360,9 +360,9 @@ Partial Public Class VplayerF
 
                                         ' find screen in sclscreens
 
-                                        Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(i).DeviceName.Substring(WorkScreens(i).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                        Dim theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.name = WorkScreens(i).DeviceName)
                                         If theLSOScreen1 Is Nothing Then
-                                            theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(i).DeviceName.Substring(WorkScreens(i).DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                            theLSOScreen1 = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = WorkScreens(i).DeviceName)
                                         End If
 
                                         'read real screen data
@@ -380,7 +380,7 @@ Partial Public Class VplayerF
                                             maxWidthWorkScreens += theLSOScreen1.width
                                         Else
                                             If i = 0 Then newScreenformatX = CInt(WorkScreens(i).WorkingArea.Location.X * newScreenXScale)
-                                            newScreenformatX = If(WorkScreens(i).WorkingArea.Location.X > newScreenformatX, newScreenformatX, WorkScreens(i).WorkingArea.Location.X)
+                                            newScreenformatX = If(CInt(WorkScreens(i).WorkingArea.Location.X * newScreenXScale) > newScreenformatX, newScreenformatX, CInt(WorkScreens(i).WorkingArea.Location.X * newScreenXScale))
                                             maxHeightWorkScreens = If(newScreenResolution.Height <= maxHeightWorkScreens, newScreenResolution.Height, maxHeightWorkScreens)
                                             maxWidthWorkScreens += newScreenResolution.Width
                                         End If
@@ -589,9 +589,9 @@ Partial Public Class VplayerF
                                     ' preferred. "dummy" marks that none was found, and then
                                     ' the first available screen is taken.
                                     For Each availableDisplayScreen In AvailableDisplayScreens
-                                        currentLSOScreen = configLSOScreens.allScreens.Find(Function(x) x.name = availableDisplayScreen.DeviceName.Substring(availableDisplayScreen.DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                        currentLSOScreen = configLSOScreens.allScreens.Find(Function(x) x.name = availableDisplayScreen.DisplayName)
                                         If currentLSOScreen Is Nothing Then
-                                            currentLSOScreen = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = availableDisplayScreen.DeviceName.Substring(availableDisplayScreen.DeviceName.IndexOf("\\.\DISPLAY") + 10))
+                                            currentLSOScreen = configLSOScreens.allScreens.Find(Function(x) x.DisplayName = availableDisplayScreen.DisplayName)
                                         End If
                                         If currentLSOScreen?.primary Then
                                             defaultavailableDisplayScreen = availableDisplayScreen
@@ -600,6 +600,7 @@ Partial Public Class VplayerF
                                     Next
                                     If defaultavailableDisplayScreen.DisplayName = "dummy" Then
                                         defaultavailableDisplayScreen = AvailableDisplayScreens(0)
+                                        currentLSOScreen = configLSOScreens.allScreens.Find(Function(x) x.name = defaultavailableDisplayScreen.DisplayName OrElse x.DisplayName = defaultavailableDisplayScreen.DisplayName)
                                     End If
 
                                     ' define primary Screen in displays

@@ -28,8 +28,9 @@ Partial Public Class VplayerF
 #Region "Methods"
 
     ''' <summary>
-    ''' Sends crash and reload details to the CD server. The four cr_ fields of DCR are cleared only
-    ''' after the server answers "true", so a failed send leaves them in place for the next call.
+    ''' Sends crash and reload details to the CD server. The four cr_ fields of the sent object (DCR
+    ''' or another status) are cleared only after the server answers "true", so a failed send leaves
+    ''' them in place for the next call, and DCR keeps details that another status did not carry.
     ''' </summary>
     Public Async Function SendStatus2CD(data As DCRStatusJSON) As Task
         Using Client = GetHTTPClient()
@@ -51,7 +52,7 @@ Partial Public Class VplayerF
                     ' parameter.
                     If String.IsNullOrEmpty(jwt) Then Await GetJWT()
                     Dim b As New UriBuilder(String.Format("{0}/CDManagement.svc/AddCrashReloadStatus", CDUrl))
-                    b.Query = String.Format("customername={0}&deviceid={1}&statusjson={2}&hash={3}", Customer, did, json, jwt)
+                    b.Query = String.Format("customername={0}&deviceid={1}&statusjson={2}&hash={3}", Customer, did, Uri.EscapeDataString(json), jwt)
                     Dim url As String = b.ToString
                     Response = Await Client.GetAsync(url)
                     If Response.IsSuccessStatusCode Then
@@ -63,10 +64,10 @@ Partial Public Class VplayerF
                         ' Catch.
                         returnValue = returnValue.Replace("\/", "/").Substring(5, returnValue.Length - 6).Trim(ChrW(34))
                         If returnValue.ToLower = "true" Then
-                            DebugWrite("SendStatus2CD", String.Format("Device CR Status erfolgreich gesendet. cr_error: {0}, cr_errortimestamp: {1}, cr_reloadtimestamp: {2}, cr_started: {3}", DCR.cr_error, DCR.cr_errortimestamp, DCR.cr_reloadtimestamp, DCR.cr_started))
+                            DebugWrite("SendStatus2CD", String.Format("Device CR Status erfolgreich gesendet. cr_error: {0}, cr_errortimestamp: {1}, cr_reloadtimestamp: {2}, cr_started: {3}", data.cr_error, data.cr_errortimestamp, data.cr_reloadtimestamp, data.cr_started))
                             ' Clearing runs only after a confirmed send, so unconfirmed details
                             ' are never lost.
-                            With DCR
+                            With data
                                 .cr_error = ""
                                 .cr_errortimestamp = ""
                                 .cr_reloadtimestamp = ""
@@ -97,7 +98,7 @@ Partial Public Class VplayerF
     ''' </summary>
     Public Async Sub AddDeviceSatus(data As DStatusJSON)
         Dim uriResult As Uri = Nothing
-        Dim validuri As Boolean = Uri.TryCreate(CDUrl, UriKind.Absolute, uriResult)
+        Dim validuri As Boolean = Uri.TryCreate(CustomerUrl, UriKind.Absolute, uriResult)
         If validuri = False Then Exit Sub
         Using Client = GetHTTPClient()
             Dim Response As System.Net.Http.HttpResponseMessage = Nothing

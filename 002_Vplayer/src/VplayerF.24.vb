@@ -288,7 +288,16 @@ Partial Public Class VplayerF
                                 End If
                             End Try
 
+                            ' New Uri throws on a string that is not an absolute URI, and the outer
+                            ' Catch logs it before anything is created or registered.
+                            Dim ab As New Uri(b4u.url)
                             Dim wvb = Await MakeWV2Browser()
+                            ' Another request with this id may have registered its browser while
+                            ' this one was being created; the id keeps that one.
+                            If B4UrlList.Exists(Function(x) x.id = b4u.id) Then
+                                wvb.Dispose()
+                                Exit Sub
+                            End If
                             With wvb
                                 .Dock = DockStyle.None
                                 ' A popup's Tag is its opener's MainBID, which its close button reads.
@@ -334,9 +343,6 @@ Partial Public Class VplayerF
                                     DebugWrite(GetCaller, $"BringToFront url: {r.url}")
                                     CefBToFront(wvb)
                                 End If
-                                ' New Uri throws on a string that is not an absolute URI, and the
-                                ' outer Catch logs it.
-                                Dim ab As New Uri(b4u.url)
                                 wvb.Source = ab
                                 ' A close icon is added for popups and for either close-icon
                                 ' keyword. Otherwise any close icon held for this url is removed.

@@ -226,9 +226,8 @@ Partial Public Class VplayerF
                                                     Try
                                                         If boPreviousReturnState Then
                                                             If parameter.Length > 2 Then
-                                                                ' If FillTag throws, the state keeps its previous
-                                                                ' value of True, so later steps still run.
-                                                                ' ignoreerror only turns a False result into True.
+                                                                ' If FillTag throws, the step counts as failed.
+                                                                ' ignoreerror turns a failure into True.
                                                                 ' Too few parameters skip the step without touching
                                                                 ' the state. The same rules hold for trigger,
                                                                 ' checkbox, selectbox and submit.
@@ -241,7 +240,7 @@ Partial Public Class VplayerF
                                                             End If
                                                         End If
                                                     Catch ex As Exception
-
+                                                        boPreviousReturnState = boIgnoreError
                                                     End Try
                                                     Exit Select
                                                 Case "trigger"
@@ -257,7 +256,7 @@ Partial Public Class VplayerF
                                                             End If
                                                         End If
                                                     Catch ex As Exception
-
+                                                        boPreviousReturnState = boIgnoreError
                                                     End Try
                                                     Exit Select
                                                 Case "checkbox"
@@ -273,7 +272,7 @@ Partial Public Class VplayerF
                                                             End If
                                                         End If
                                                     Catch ex As Exception
-
+                                                        boPreviousReturnState = boIgnoreError
                                                     End Try
                                                     Exit Select
                                                 Case "selectbox"
@@ -289,7 +288,7 @@ Partial Public Class VplayerF
                                                             End If
                                                         End If
                                                     Catch ex As Exception
-
+                                                        boPreviousReturnState = boIgnoreError
                                                     End Try
                                                     Exit Select
                                                 Case "submit"
@@ -305,7 +304,7 @@ Partial Public Class VplayerF
                                                             End If
                                                         End If
                                                     Catch ex As Exception
-
+                                                        boPreviousReturnState = boIgnoreError
                                                     End Try
                                                     Exit Select
                                                 Case "alternate1"
@@ -328,8 +327,9 @@ Partial Public Class VplayerF
                                                     ' failed. It then flips the state as alternate1
                                                     ' does, and alternate2 records whether the first
                                                     ' fallback succeeded. When alternate1 is True, the
-                                                    ' state and alternate2 keep their values. The flags
-                                                    ' are never reset within one macro run.
+                                                    ' state keeps its value and alternate2 becomes True,
+                                                    ' so an earlier success skips every later fallback.
+                                                    ' The flags are never reset within one macro run.
                                                     If (alternate1 = False) Then
                                                         If (boPreviousReturnState = False) Then
                                                             alternate2 = False
@@ -338,6 +338,8 @@ Partial Public Class VplayerF
                                                             alternate2 = True
                                                             boPreviousReturnState = False
                                                         End If
+                                                    Else
+                                                        alternate2 = True
                                                     End If
                                                     DebugWrite(GetCaller("ExecutePageMacro"), $"Alternate 2 alt1: {alternate2.ToString()}, pr: {boPreviousReturnState.ToString()}")
                                                     Exit Select
@@ -353,6 +355,8 @@ Partial Public Class VplayerF
                                                             alternate3 = True
                                                             boPreviousReturnState = False
                                                         End If
+                                                    Else
+                                                        alternate3 = True
                                                     End If
                                                     DebugWrite(GetCaller("ExecutePageMacro"), $"Alternate 3 alt2: {alternate3.ToString()}, pr: {boPreviousReturnState.ToString()}")
                                                     Exit Select
@@ -365,6 +369,8 @@ Partial Public Class VplayerF
                                                             alternate4 = True
                                                             boPreviousReturnState = False
                                                         End If
+                                                    Else
+                                                        alternate4 = True
                                                     End If
                                                     DebugWrite(GetCaller("ExecutePageMacro"), $"Alternate 4 alt3: {alternate4.ToString()}, pr: {boPreviousReturnState.ToString()}")
                                                     Exit Select
@@ -377,6 +383,8 @@ Partial Public Class VplayerF
                                                             alternate5 = True
                                                             boPreviousReturnState = False
                                                         End If
+                                                    Else
+                                                        alternate5 = True
                                                     End If
                                                     DebugWrite(GetCaller("ExecutePageMacro"), $"Alternate 5 alt4: {alternate5.ToString()}, pr: {boPreviousReturnState.ToString()}")
                                                     Exit Select

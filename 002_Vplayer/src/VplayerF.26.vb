@@ -145,6 +145,7 @@ Partial Public Class VplayerF
                                 (function() {
                                     var fieldname = " + fieldname + ";
                                     fieldname.removeAttribute('checked');
+                                    fieldname.checked = false;
                                     var " + eventname + " = new Event('change');
                                     fieldname.dispatchEvent(" + eventname + ");
                                     return fieldname.value
@@ -154,6 +155,7 @@ Partial Public Class VplayerF
                                 (function() {
                                     var fieldname = " + fieldname + ";
                                     fieldname.setAttribute('checked', 'checked');
+                                    fieldname.checked = true;
                                     var " + eventname + " = new Event('change');
                                     fieldname.dispatchEvent(" + eventname + ");
                                     return fieldname.value

@@ -118,7 +118,7 @@ Partial Public Class VplayerF
                             ' command is turned into True, so later commands still run.
                             If line2execute.ToLower().Contains("ignoreerror") Then
                                 ignorError = True
-                                line2execute = Regex.Replace(line2execute, "ignoreerror", "")
+                                line2execute = Regex.Replace(line2execute, "ignoreerror", "", RegexOptions.IgnoreCase)
                                 line2execute = line2execute.Trim()
                             End If
 
@@ -204,10 +204,9 @@ Partial Public Class VplayerF
 
                                     Case "fill"
 
-                                        ' If the helper throws, the assignment never happens, so
-                                        ' pageReturnState keeps its previous True value and the
-                                        ' macro continues. The same holds for the other action
-                                        ' commands.
+                                        ' If the helper throws, the step counts as failed, or as
+                                        ' passed with ignoreerror. The same holds for the other
+                                        ' action commands.
                                         Try
                                             If pageReturnState AndAlso lineSplitArray.Length > 2 Then
                                                 pageReturnState = Await FillTagF(b4u, lineSplitArray(1), lineSplitArray(2))
@@ -216,6 +215,7 @@ Partial Public Class VplayerF
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            pageReturnState = ignorError
                                         End Try
 
                                     Case "trigger"
@@ -228,6 +228,7 @@ Partial Public Class VplayerF
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            pageReturnState = ignorError
                                         End Try
 
                                     Case "checkbox"
@@ -240,6 +241,7 @@ Partial Public Class VplayerF
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            pageReturnState = ignorError
                                         End Try
 
                                     Case "selectbox"
@@ -252,6 +254,7 @@ Partial Public Class VplayerF
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            pageReturnState = ignorError
                                         End Try
 
                                     Case "submit"
@@ -264,6 +267,7 @@ Partial Public Class VplayerF
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            pageReturnState = ignorError
                                         End Try
 
                                     ' Starts the first alternative block. If the commands since
@@ -284,8 +288,9 @@ Partial Public Class VplayerF
                                         DebugWrite(GetCaller("ExecutePageMacroF"), $"Alternate 1 base: {altReturnState.ToString}, pr: {pageReturnState.ToString}")
 
                                     ' Each later alternateN reads only the flag written by
-                                    ' alternate(N-1). When that flag is True, pageReturnState and
-                                    ' this marker's own flag are left as they are. The flags are
+                                    ' alternate(N-1). When that flag is True, pageReturnState is
+                                    ' left as it is and this marker's own flag is set True, so an
+                                    ' earlier success skips every later block. The flags are
                                     ' local to this call and only set by these markers, so markers
                                     ' are expected in order 1 to 5.
                                     Case "alternate2"
@@ -298,6 +303,8 @@ Partial Public Class VplayerF
                                                 alt1ReturnState = True
                                                 pageReturnState = False
                                             End If
+                                        Else
+                                            alt1ReturnState = True
                                         End If
                                         DebugWrite(GetCaller("ExecutePageMacroF"), $"Alternate 2 alt1: {alt1ReturnState.ToString}, pr: {pageReturnState.ToString}")
 
@@ -311,6 +318,8 @@ Partial Public Class VplayerF
                                                 alt2ReturnState = True
                                                 pageReturnState = False
                                             End If
+                                        Else
+                                            alt2ReturnState = True
                                         End If
                                         DebugWrite(GetCaller("ExecutePageMacroF"), $"Alternate 3 alt2: {alt2ReturnState.ToString}, pr: {pageReturnState.ToString}")
 
@@ -324,6 +333,8 @@ Partial Public Class VplayerF
                                                 alt3ReturnState = True
                                                 pageReturnState = False
                                             End If
+                                        Else
+                                            alt3ReturnState = True
                                         End If
                                         DebugWrite(GetCaller("ExecutePageMacroF"), $"Alternate 4 alt3: {alt3ReturnState.ToString}, pr: {pageReturnState.ToString}")
 
@@ -337,6 +348,8 @@ Partial Public Class VplayerF
                                                 alt4ReturnState = True
                                                 pageReturnState = False
                                             End If
+                                        Else
+                                            alt4ReturnState = True
                                         End If
                                         DebugWrite(GetCaller("ExecutePageMacroF"), $"Alternate 5 alt4: {alt4ReturnState.ToString}, pr: {pageReturnState.ToString}")
 

@@ -140,6 +140,7 @@ Partial Public Class VplayerF
                                 (function() {
                                     var fieldname = " & newfield & ";
                                     fieldname.removeAttribute('checked');
+                                    fieldname.checked = false;
                                     var " & eventname5 & " = new Event('change');
                                     fieldname.dispatchEvent(" & eventname5 & ");
                                     return fieldname.value
@@ -150,6 +151,7 @@ Partial Public Class VplayerF
                                 (function() {
                                     var fieldname = " & newfield & ";
                                     fieldname.setAttribute('checked', 'checked');
+                                    fieldname.checked = true;
                                     var " & eventname5 & " = new Event('change');
                                     fieldname.dispatchEvent(" & eventname5 & ");
                                     return fieldname.value

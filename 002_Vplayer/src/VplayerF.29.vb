@@ -146,7 +146,9 @@ jump1:
                            End Try
                         End If
 
-                        If Not String.IsNullOrEmpty(todoScripts) AndAlso todoScripts = "null" Then
+                        ' An empty result means the script did not run: it threw, or there was
+                        ' neither view nor frame.
+                        If String.IsNullOrEmpty(todoScripts) OrElse todoScripts = "null" Then
                            DebugWrite(GetCaller, String.Format("error injecting javascript as string from file: {0}", filePath))
                            Return "error"
                         End If
@@ -197,7 +199,9 @@ jump1:
                            End Try
                         End If
 
-                        If Not String.IsNullOrEmpty(todoScripts) AndAlso todoScripts = "null" Then
+                        ' An empty result means the script did not run: it threw, or there was
+                        ' neither view nor frame.
+                        If String.IsNullOrEmpty(todoScripts) OrElse todoScripts = "null" Then
                            DebugWrite(GetCaller, String.Format("error injecting interval javascript as string from file: {0}", filePath))
                            Return "error"
                         End If
@@ -227,10 +231,11 @@ jump1:
                                                    input.addEventListener('focus', onInputFocus);
                                                    input.removeEventListener('input', onInputChange);
                                                    input.addEventListener('input', onInputChange);
-                                               });"
+                                               });
+                                              true;"
 
                todoScripts = Await wv22inject.CoreWebView2.ExecuteScriptAsync(updatescript)
-               ' Log when the script did not run properly.
+               ' The script ends with true, so "null" means it threw.
                If Not String.IsNullOrEmpty(todoScripts) AndAlso todoScripts = "null" Then
                   DebugWrite(GetCaller, String.Format("error injecting javascript as string: {0}", updatescript))
                End If

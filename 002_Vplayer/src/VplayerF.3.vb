@@ -329,8 +329,9 @@ Partial Public Class VplayerF
                     BrowserP.SuspendLayout()
 
                     If param.Count > 1 AndAlso Not String.IsNullOrEmpty(param(1)) Then startparam = param(1)
-                    If param.Count > 2 Then Boolean.TryParse(param(2), ShFS)
-                    If param.Count > 3 Then Boolean.TryParse(param(3), ShS)
+                    ' An empty or unreadable flag keeps its default of True.
+                    If param.Count > 2 AndAlso Not Boolean.TryParse(param(2), ShFS) Then ShFS = True
+                    If param.Count > 3 AndAlso Not Boolean.TryParse(param(3), ShS) Then ShS = True
                     If param.Count > 4 AndAlso Not String.IsNullOrEmpty(param(4)) Then mode = param(4)
                     Dim proc_name As String = System.IO.Path.GetFileNameWithoutExtension(IO.Path.GetFileName(param(0)))
                     Dim procs() As Process = Process.GetProcessesByName(proc_name)
@@ -400,6 +401,9 @@ Partial Public Class VplayerF
                 End If
             End If
         Catch ex As Exception
+            ' Layout suspended above is resumed after a failure too.
+            Me.ResumeLayout(True)
+            BrowserP.ResumeLayout(True)
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If ex.InnerException IsNot Nothing Then
                     WriteError($"{GetCaller("StartWinApp")}: Fehlermeldung: {ex.Message}, InnerException: {If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message)}")

@@ -123,7 +123,7 @@ Partial Public Class VplayerF
                             DebugWrite(GetCaller("b4u_NavigationCompleted"), $"Keyboard injection result: {jsKeyboardresult}")
                         End If
                         If webViewParentData IsNot Nothing Then
-                            If webViewParentData.restartonce AndAlso webViewParentData.isRestartet AndAlso webViewParentData.restartonce AndAlso Not webViewParentData.isRestartet Then
+                            If webViewParentData.restartonce AndAlso Not webViewParentData.isRestartet Then
                                 webViewParentData.isRestartet = True
                                 webViewParentData.FrameLoaded = False
                                 DebugWrite(GetCaller("b4u_NavigationCompleted"), $"Popup Parent reload url: {webViewParentData.url}")

@@ -383,6 +383,8 @@ Partial Public Class VplayerF
               RemoveHandler ct.Click, AddressOf CPB_Click
               BrowserP.Controls.Remove(ct)
               DebugWrite(GetCaller, String.Format("ClosePopupButton removed id: {0}, Anzahl BrowserP Controls: {1}", ct.Tag, BrowserP.Controls.Count.ToString))
+              ct.BackgroundImage?.Dispose()
+              ct.Dispose()
               ct = Nothing
             End If
           Next

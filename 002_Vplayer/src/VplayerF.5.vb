@@ -313,6 +313,9 @@ Partial Public Class VplayerF
                         msg = "true"
                     End If
                 End If
+                For Each p As Process In procs
+                    p.Dispose()
+                Next
             End If
         Catch ex As Exception
             If Not String.IsNullOrEmpty(ex.Message) Then
@@ -431,11 +434,12 @@ Partial Public Class VplayerF
                 End If
             End If
         Catch ex As Exception
+            ' WriteError writes through DebugWrite, so a failure here goes to the console.
             If Not String.IsNullOrEmpty(ex.Message) Then
                 If ex.InnerException IsNot Nothing Then
-                    WriteError(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), GetCaller("DebugWrite")))
+                    Console.WriteLine(String.Format("{2}: Fehlermeldung: {0}, InnerException: {1}", ex.Message, If(ex.InnerException.InnerException IsNot Nothing, ex.InnerException.InnerException.Message, ex.InnerException.Message), GetCaller("DebugWrite")))
                 Else
-                    WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, GetCaller("DebugWrite")))
+                    Console.WriteLine(String.Format("{1}: Fehlermeldung: {0}", ex.Message, GetCaller("DebugWrite")))
                 End If
             End If
         End Try
@@ -515,6 +519,7 @@ Partial Public Class VplayerF
                 If GetVCPFeatureAndVCPFeatureReply(monitors(0).hPhysicalMonitor, c, IntPtr.Zero, CurrentValue, MaxValue) Then
                     retValue = CurrentValue
                 End If
+                DestroyPhysicalMonitors(CUInt(monitors.Length), monitors)
             End If
         Catch ex As Exception
             If ex IsNot Nothing AndAlso Not String.IsNullOrEmpty(ex.Message) Then

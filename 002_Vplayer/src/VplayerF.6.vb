@@ -375,9 +375,9 @@ Partial Public Class VplayerF
                                     ' Handlers are detached before Dispose so that no event from
                                     ' this browser reaches the form's handlers during teardown.
                                     RemoveHandler data4u4stop.b4url.NavigationStarting, AddressOf chromeBrowser_NavigationStarting
-                                    RemoveHandler data4u4stop.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
+                                    If data4u4stop.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler data4u4stop.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
                                     RemoveHandler data4u4stop.b4url.NavigationCompleted, AddressOf b4u_NavigationCompleted
-                                    RemoveHandler data4u4stop.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
+                                    If data4u4stop.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler data4u4stop.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
                                     RemoveHandler data4u4stop.b4url.KeyDown, AddressOf chromeBrowser_KeyDown
                                     RemoveHandler data4u4stop.b4url.WebMessageReceived, AddressOf allCB_WebMessageReceived
                                     If data4u4stop.fschedule IsNot Nothing Then

@@ -37,9 +37,9 @@ Partial Public Class VplayerF
                             BrowserP.Controls.Remove(l1.b4url)
                             If l1.b4url IsNot Nothing Then
                                 RemoveHandler l1.b4url.NavigationStarting, AddressOf chromeBrowser_NavigationStarting
-                                RemoveHandler l1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
+                                If l1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler l1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
                                 RemoveHandler l1.b4url.NavigationCompleted, AddressOf b4u_NavigationCompleted
-                                RemoveHandler l1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
+                                If l1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler l1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
                                 RemoveHandler l1.b4url.KeyDown, AddressOf chromeBrowser_KeyDown
                                 RemoveHandler l1.b4url.WebMessageReceived, AddressOf allCB_WebMessageReceived
                                 If l1.fschedule IsNot Nothing Then
@@ -106,9 +106,9 @@ Partial Public Class VplayerF
                             BrowserP.Controls.Remove(l1.b4url)
                             If l1.b4url IsNot Nothing Then
                                 RemoveHandler l1.b4url.NavigationStarting, AddressOf chromeBrowser_NavigationStarting
-                                RemoveHandler l1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
+                                If l1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler l1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
                                 RemoveHandler l1.b4url.NavigationCompleted, AddressOf b4u_NavigationCompleted
-                                RemoveHandler l1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
+                                If l1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler l1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
                                 RemoveHandler l1.b4url.KeyDown, AddressOf chromeBrowser_KeyDown
                                 RemoveHandler l1.b4url.WebMessageReceived, AddressOf allCB_WebMessageReceived
                             End If
@@ -177,9 +177,9 @@ Partial Public Class VplayerF
                                 BrowserP.Controls.Remove(d2.b4url)
                                 If d2.b4url IsNot Nothing Then
                                     RemoveHandler d2.b4url.NavigationStarting, AddressOf chromeBrowser_NavigationStarting
-                                    RemoveHandler d2.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
+                                    If d2.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler d2.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
                                     RemoveHandler d2.b4url.NavigationCompleted, AddressOf b4u_NavigationCompleted
-                                    RemoveHandler d2.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
+                                    If d2.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler d2.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
                                     RemoveHandler d2.b4url.KeyDown, AddressOf chromeBrowser_KeyDown
                                     RemoveHandler d2.b4url.WebMessageReceived, AddressOf allCB_WebMessageReceived
                                     If d2.fschedule IsNot Nothing Then
@@ -216,9 +216,9 @@ Partial Public Class VplayerF
                                     Catch
                                     End Try
                                     RemoveHandler d1.b4url.NavigationStarting, AddressOf chromeBrowser_NavigationStarting
-                                    RemoveHandler d1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
+                                    If d1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler d1.b4url.CoreWebView2.FrameCreated, AddressOf chromeBrowser_FrameCreated
                                     RemoveHandler d1.b4url.NavigationCompleted, AddressOf b4u_NavigationCompleted
-                                    RemoveHandler d1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
+                                    If d1.b4url.CoreWebView2 IsNot Nothing Then RemoveHandler d1.b4url.CoreWebView2.NewWindowRequested, AddressOf b4u_NewWindowsRequested
                                     RemoveHandler d1.b4url.KeyDown, AddressOf chromeBrowser_KeyDown
                                     RemoveHandler d1.b4url.WebMessageReceived, AddressOf allCB_WebMessageReceived
                                     d1.b4url.Dispose()

@@ -166,8 +166,6 @@ Partial Public Class VplayerF
                                 .NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore
                             }
 
-                            Dim JsonString As String = Newtonsoft.Json.JsonConvert.SerializeObject(neupopup, options)
-
                             If callingb4u.leaveallpopup Then
                                 neupopup.leaveallpopup = True
                             Else
@@ -176,6 +174,8 @@ Partial Public Class VplayerF
                                 StopPopup4ID(callingb4u.id)
 
                             End If
+
+                            Dim JsonString As String = Newtonsoft.Json.JsonConvert.SerializeObject(neupopup, options)
 
                             StartChrome4URL(JsonString)
 
@@ -659,6 +659,7 @@ Partial Public Class VplayerF
                 End If
 
                 If Not isSuccessful Then WriteError($"GetIP4DNSName: DNSName: {dnsname}, KEINE IP Adresse gefunden, die auch erfolgreich gepingt werden kann")
+                ping.Dispose()
             End If
 
         Catch ex As Exception

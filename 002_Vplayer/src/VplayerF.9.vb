@@ -177,8 +177,8 @@ Partial Public Class VplayerF
             Me.Text = PlayerMainWinTitle
             ' The digits after "player" in the name, in any case, set a start delay in seconds.
             ' For example, "cosPlayer12" gives "12", a wait of 12000 ms. Text that is not a number
-            ' gives no delay.
-            Dim p_id As String = PlayerName.ToLower.Substring(PlayerName.ToLower.IndexOf("player") + 6)
+            ' gives no delay, and so does a name without "player".
+            Dim p_id As String = If(PlayerName.ToLower.Contains("player"), PlayerName.ToLower.Substring(PlayerName.ToLower.IndexOf("player") + 6), "")
             If Not String.IsNullOrEmpty(p_id) Then
                 Dim c_waitcounter As Integer = 0
                 If Integer.TryParse(p_id, c_waitcounter) Then

@@ -84,6 +84,9 @@ Partial Public Class VplayerF
     <DllImport("dxva2.dll", SetLastError:=True)>
     Public Shared Function GetPhysicalMonitorsFromHMONITOR(ByVal hMonitor As IntPtr, ByVal dwPhysicalMonitorArraySize As UInt32, <Out()> ByVal pPhysicalMonitorArray As PHYSICAL_MONITOR()) As Boolean
     End Function
+    <DllImport("dxva2.dll", SetLastError:=True)>
+    Public Shared Function DestroyPhysicalMonitors(ByVal dwPhysicalMonitorArraySize As UInt32, ByVal pPhysicalMonitorArray As PHYSICAL_MONITOR()) As Boolean
+    End Function
 
     ''' <summary>
     ''' The handle here is a physical monitor handle from GetPhysicalMonitorsFromHMONITOR, not an

@@ -36,11 +36,14 @@ Partial Public Class VplayerF
           Dim configUrl As String = String.Format("{0}/devices/vp/{1}/config.json", domain, did)
 
           content = ""
+          Dim configUnreadable As Boolean = False
           If Player.enableConfigManagement Then
             Try
               content = Await client.GetStringAsync(configUrl).ConfigureAwait(False)
             Catch ex As Exception
-
+              ' Only a missing file (404) means the server has no config; after any other error
+              ' the server's config is not overwritten below.
+              configUnreadable = Not ex.Message.Contains("404")
             End Try
 
           End If
@@ -122,7 +125,7 @@ Partial Public Class VplayerF
             Try
               File.WriteAllText(ConfigFile, content)
               ' Upload the new ConfigFile to the server
-              If Player.enableConfigManagement Then
+              If Player.enableConfigManagement AndAlso Not configUnreadable Then
                 Await ManageConfigFile("upload", configUrl, "false", "false")
               End If
               resultit = "cdpoInitDone: Neues Config File erfolgreich"
@@ -132,7 +135,7 @@ Partial Public Class VplayerF
                 File.Delete(ConfigFile)
                 File.Move(ConfigFile & ".save", ConfigFile)
               End If
-              ' kein logging hier im Fehlerfall, keine Trace und Logverzeichnisse hier verfügbar
+              resultit = "cdpoInitDone: Fehler beim Schreiben oder Hochladen des neuen Config Files, Fehlermeldung: " & ex.Message
             End Try
           End If
 
@@ -198,6 +201,7 @@ Partial Public Class VplayerF
             p_item.StartInfo.CreateNoWindow = False
             p_item.EnableRaisingEvents = True
             p_item.Start()
+            p_item.Dispose()
 
           Else
 

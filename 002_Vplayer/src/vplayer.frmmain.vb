@@ -163,24 +163,29 @@ Partial Public Class VplayerF
                             For Each originalfile In copiedFiles
                                 ' A target that had no original got no _save, so it is deleted
                                 ' here and not replaced: files that are new in this update are
-                                ' removed. This loop has no Try of its own.
-                                If File.Exists(originalfile) Then
-                                    File.Delete(originalfile)
-                                End If
-                                If File.Exists(originalfile & "_save") Then
-                                    File.Copy(originalfile & "_save", originalfile)
-                                End If
+                                ' removed. A file that cannot be restored is logged, and the scan
+                                ' below tries its _save again.
+                                Try
+                                    If File.Exists(originalfile) Then
+                                        File.Delete(originalfile)
+                                    End If
+                                    If File.Exists(originalfile & "_save") Then
+                                        File.Copy(originalfile & "_save", originalfile)
+                                    End If
+                                Catch ex As Exception
+                                    WriteError(String.Format("DoingCosUpdate cosWatcher: Fehler beim Originalzustand wiederherstellen (Step 2) von {0}. Fehlermeldung: {1} ", originalfile, ex.Message))
+                                End Try
                             Next
                             ' ===> jetzt alle _save wieder löschen
                             Dim delSaveFiles As String() = Directory.GetFiles(ExeDir, "*_save", SearchOption.AllDirectories)
                             For Each delsavefile In delSaveFiles
                                 Try
-                                    If File.Exists(delsavefile.Replace("_save", "")) Then
-                                        File.Delete(delsavefile.Replace("_save", ""))
+                                    If File.Exists(delsavefile.Remove(delsavefile.Length - "_save".Length)) Then
+                                        File.Delete(delsavefile.Remove(delsavefile.Length - "_save".Length))
                                     End If
                                     ' If the copy fails, the Delete is skipped and the backup
                                     ' stays for a later attempt.
-                                    File.Copy(delsavefile, delsavefile.Replace("_save", ""))
+                                    File.Copy(delsavefile, delsavefile.Remove(delsavefile.Length - "_save".Length))
                                     File.Delete(delsavefile)
                                 Catch ex As Exception
                                     WriteError(String.Format("DoingCosUpdate cosWatcher: Fehler beim Originalzustand wiederherstellen (Step 2) von {0}. Fehlermeldung: {1} ", delsavefile, ex.Message))
@@ -193,10 +198,10 @@ Partial Public Class VplayerF
                         Dim delSaveFiles As String() = Directory.GetFiles(ExeDir, "*_save", SearchOption.AllDirectories)
                         For Each delsavefile In delSaveFiles
                             Try
-                                If File.Exists(delsavefile.Replace("_save", "")) Then
-                                    File.Delete(delsavefile.Replace("_save", ""))
+                                If File.Exists(delsavefile.Remove(delsavefile.Length - "_save".Length)) Then
+                                    File.Delete(delsavefile.Remove(delsavefile.Length - "_save".Length))
                                 End If
-                                File.Copy(delsavefile, delsavefile.Replace("_save", ""))
+                                File.Copy(delsavefile, delsavefile.Remove(delsavefile.Length - "_save".Length))
                                 File.Delete(delsavefile)
                             Catch ex As Exception
                                 WriteError(String.Format("DoingCosUpdate cosWatcher: Fehler beim Originalzustand wiederherstellen von {0}. Fehlermeldung: {1} ", delsavefile, ex.Message))

@@ -316,7 +316,10 @@ Partial Module Module1
                     OSKTopMost = True
                 End If
             Catch ex As Exception
-                'commandlineargs
+                'commandlineargs: an argument that cannot be read (seconds not a number, autostart
+                'not true/false) ends the watcher before anything is started.
+                Console.WriteLine($"Main: Fehler in den Eingabeparametern: {ex.Message}")
+                Environment.Exit(1)
             End Try
             Try
                 ' The clock is set before any player starts.
@@ -793,6 +796,7 @@ Partial Module Module1
                         ' The old object is detached before it is replaced, so only the new
                         ' process reports its exit.
                         RemoveHandler .VPProcess.Exited, AddressOf VPProcess_Exited
+                        .VPProcess.Dispose()
                         .VPProcess = New Process()
                         .VPProcess.StartInfo.FileName = thePlayer.FileName
                         .VPProcess.StartInfo.Arguments = thePlayer.Arguments
@@ -871,7 +875,8 @@ Partial Module Module1
 
                 'Change Code Start A
                 'cosPlayer am Leben?
-                For Each vp In VplayerPs
+                ' A copy: a player exit handled meanwhile may rebuild VplayerPs through Startup.
+                For Each vp In VplayerPs.ToList()
                     Try
                         vp.IsChecked = False
                         Try
@@ -1458,7 +1463,9 @@ Partial Module Module1
                 End If
             End If
         Finally
-            If (theTimer IsNot Nothing) Then
+            ' Only a timer this function paused for an update is restarted here; otherwise the
+            ' caller's own check is still running and restarts it when done.
+            If (theTimer IsNot Nothing) AndAlso UpdateError Then
                 theTimer.Enabled = True
                 theTimer.Start()
             End If
@@ -1483,10 +1490,10 @@ Partial Module Module1
                 End If
                 Dim affectedProcess As Process = CType(sender, Process)
                 Dim affectedVPlayerP As VplayerP = Nothing
-                If Not (affectedProcess.Id = 0 OrElse affectedProcess.StartInfo Is Nothing) Then
-                    ' Lookup is by process id first. The arguments string only matters as the
-                    ' fallback name match.
-                    affectedVPlayerP = FindPlayerInLocalDB(affectedProcess.Id, affectedProcess.StartInfo.Arguments)
+                If Not (affectedProcess.Id = 0) Then
+                    ' Lookup is by process id first. The fallback name is that of the player whose
+                    ' process object raised the event: an adopted process has no start info to read.
+                    affectedVPlayerP = FindPlayerInLocalDB(affectedProcess.Id, If(VplayerPs.Find(Function(x) x.VPProcess Is affectedProcess)?.Playername, ""))
                     If Not (affectedVPlayerP Is Nothing) Then
                         ' Exit code 99, logged as a plain exit, gets a full StartPlayer restart.
                         ' Code 1, logged as a restart by the player itself, only waits for the new

@@ -246,6 +246,8 @@ int GetPhysicalMonitorsFromHMONITOR(intptr_t hmonitor, uint32_t size, char *moni
     return 1;
 }
 
+int DestroyPhysicalMonitors(uint32_t size, char *monitors) { return 1; }   /* the handles above hold nothing */
+
 static int physical(intptr_t h) { init(); int m = (int)(h - 0x200) - 1; return m >= 0 && m < nmon ? m : -1; }
 
 int GetVCPFeatureAndVCPFeatureReply(intptr_t h, int code, intptr_t type, uint32_t *current, uint32_t *max) {
