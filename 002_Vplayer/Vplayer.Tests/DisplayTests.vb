@@ -62,7 +62,7 @@ Public Class DisplayTests
         End Using
     End Sub
 
-    ''' <summary>getDMbySpecs takes the first listed mode that fits, -1 matching anything; ChangeDisplaySettings turns a landscape mode to portrait and back.</summary>
+    ''' <summary>getDMbySpecs takes the first listed mode that fits, -1 matching anything; ChangeDisplaySettings turns a landscape mode to portrait and back, applies a new mode together with a new position, and refuses a mode the adapter lacks.</summary>
     <Fact>
     Public Sub Rules_ModeChoiceAndOrientation()
         Using host As New PlayerHost()
@@ -79,6 +79,28 @@ Public Class DisplayTests
             Assert.Equal(Vplayer.Resolution.DISP_CHANGE.Successful, res.ChangeDisplaySettings(screen, mode, True))
             Assert.Equal(0UI, res.GetDisplayData("Display 0").dmDisplayOrientation)
             Assert.Equal(Vplayer.Resolution.DISP_CHANGE.NoChangeNeeded, res.ChangeDisplaySettings(screen, mode, True))
+            Dim moved As New Vplayer.hwscreen With {.name = "Display 0", .x = 0, .y = 0}
+            Assert.Equal(Vplayer.Resolution.DISP_CHANGE.Successful, res.ChangeDisplaySettings(moved, New Vplayer.deviceMode With {.width = 1024, .height = 768, .frequency = 60, .bitsperpel = 32}, True, True))
+            Assert.Equal(1024UI, res.GetDisplayData("Display 0").dmPelsWidth)
+            Assert.Equal(Vplayer.Resolution.DISP_CHANGE.BadMode, res.ChangeDisplaySettings(screen, New Vplayer.deviceMode With {.width = 800, .height = 600, .frequency = 75, .bitsperpel = 32}, True))
+            Assert.Equal(1024UI, res.GetDisplayData("Display 0").dmPelsWidth)
+            res.ChangeDisplaySettings(screen, mode, True)
+        End Using
+    End Sub
+
+    ''' <summary>P5: a stored monitor found by its description on another connector takes that connector's name, its entry is
+    ''' then kept up to date from its screen, and every rewrite of screens.json keeps a backup of its own.</summary>
+    <Fact>
+    Public Sub P5_StoredScreenEntryFollowsItsMonitor()
+        Dim screensFile As String = Path.Combine(PlayerHost.ExeDir, "screens.json")
+        Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(screensFile, "{""version"":1,""allScreens"":[{""name"":""Display 7"",""DisplayName"":""Display 7"",""devicestring"":""Stand-in monitor"",""active"":true,""boundswidth"":0}]}"))
+            Dim stored = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(screensFile))("allScreens").Single()
+            Assert.Equal("Display 0", CStr(stored("name")))
+            Assert.Equal(Screen.PrimaryScreen.Bounds.Width, CInt(stored("boundswidth")))
+            Dim backups As Integer = Directory.GetFiles(PlayerHost.ExeDir, "screens.json_*").Length
+            Thread.Sleep(1100)
+            host.UI(Function() CType(GetType(Vplayer.VplayerF).GetMethod("CheckSetScreensResolution", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(host.Form, Nothing), Task)).Wait()
+            Assert.Equal(backups + 1, Directory.GetFiles(PlayerHost.ExeDir, "screens.json_*").Length)
         End Using
     End Sub
 
@@ -111,6 +133,18 @@ Public Class DisplayTests
             PlayerHost.WaitFor(Function() Process.GetProcessesByName("sleep").Any(), "the started program")
             vi2vp.StopWinApp("/bin/sleep")
             PlayerHost.WaitFor(Function() Not Process.GetProcessesByName("sleep").Any(), "the program to stop")
+            ' Empty flags keep their default: the player steps back for the program.
+            host.Form.IsFSMode = True
+            vi2vp.StartWinApp("/bin/sleep;38;;")
+            Assert.False(host.Form.IsFSMode)
+            vi2vp.StopWinApp("/bin/sleep")
+            ' A program that cannot start leaves the window's layout working.
+            vi2vp.StartWinApp("/nonexistent/program")
+            host.UI(Sub()
+                        host.Form.WindowState = FormWindowState.Normal
+                        host.Form.Size = New System.Drawing.Size(700, 500)
+                    End Sub)
+            Assert.Equal(host.UI(Function() host.Form.ClientSize.Width), host.UI(Function() host.Form.BrowserP.Width))
         End Using
     End Sub
 End Class

@@ -72,6 +72,47 @@ Public Class PageTests
             PlayerHost.WaitFor(Function() Entry(host, "w2") IsNot Nothing, "the window")
             vi2vp.KillAllChrome4URL()
             Assert.Empty(host.UI(Function() host.Form.B4UrlList.ToList()))
+
+            ' A relative url registers nothing, so the id can be used again with a valid one.
+            vi2vp.StartChrome4URL("{""id"":""w3"",""url"":""w3.html"",""x"":0,""y"":0,""width"":10,""height"":10}")
+            vi2vp.StartChrome4URL("{""id"":""w3"",""url"":""http://demo.signage.test/w3.html"",""x"":0,""y"":0,""width"":10,""height"":10}")
+            PlayerHost.WaitFor(Function() Entry(host, "w3")?.url = "http://demo.signage.test/w3.html" AndAlso Entry(host, "w3").FrameLoaded, "the window at its valid url")
+        End Using
+    End Sub
+
+    ''' <summary>P10: a window whose browser never got its core is still closed, by id and by its close button.</summary>
+    <Fact>
+    Public Sub P10_WindowsWithoutBrowserCoreAreClosed()
+        Using host As New PlayerHost()
+            For Each id In {"u1", "u2"}
+                Dim bare As New Vplayer.data4url With {.id = id, .MainBID = id, .url = $"http://demo.signage.test/{id}.html"}
+                host.UI(Sub()
+                            bare.b4url = New Microsoft.Web.WebView2.WinForms.WebView2 With {.Tag = id, .Source = New Uri(bare.url)}
+                            host.Form.B4UrlList.Add(bare)
+                            host.Form.BrowserP.Controls.Add(bare.b4url)
+                        End Sub)
+            Next
+            host.HostObject("vi2vp").StopChrome4URL("u1")
+            Assert.Null(Entry(host, "u1"))
+            host.UI(Sub() host.Form.ClosePopupAdd(Entry(host, "u2").b4url))
+            Dim button = host.UI(Function() host.Form.BrowserP.Controls.OfType(Of Button).First(Function(b) b.Name = "http://demo.signage.test/u2.html"))
+            host.UI(Sub() GetType(Button).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(button, {EventArgs.Empty}))
+            Assert.Null(Entry(host, "u2"))
+        End Using
+    End Sub
+
+    ''' <summary>P10: a popup that has loaded reloads its restartonce opener once.</summary>
+    <Fact>
+    Public Sub P10_PopupReloadsItsRestartonceOpener()
+        Using host As New PlayerHost()
+            host.HostObject("vi2vp").StartChrome4URL("{""id"":""r1"",""url"":""http://demo.signage.test/r1.html"",""x"":0,""y"":0,""width"":50,""height"":50,""macrotext"":""usepopup restartonce""}")
+            ' On its first load the window is replaced once by its own restart.
+            PlayerHost.WaitFor(Function() Entry(host, "r1") IsNot Nothing AndAlso Entry(host, "r1").isPopup AndAlso Entry(host, "r1").FrameLoaded, "the restarted window")
+            Assert.False(Entry(host, "r1").isRestartet)
+            Const pop As String = "http://demo.signage.test/r1pop.html"
+            OpenWindow(host, Entry(host, "r1"), pop)
+            PlayerHost.WaitFor(Function() Entry(host, pop) IsNot Nothing AndAlso Entry(host, pop).FrameLoaded, "the popup")
+            PlayerHost.WaitFor(Function() Entry(host, "r1").isRestartet, "the opener's reload")
         End Using
     End Sub
 
@@ -88,6 +129,13 @@ Public Class PageTests
             Assert.Contains("var fieldname = document.getElementById('user');", sent("m1"))
             Assert.DoesNotContain("'login'", sent("m1"))
             Assert.Matches("insertText', false, ""demo""\).*document\.getElementById\('login'\)\.click\(\)", sent("m2").Replace(vbLf, " ").Replace(vbCr, " "))
+
+            ' A checkbox sets the box's live state; after a step that succeeded, every alternate block is skipped.
+            host.HostObject("vi2vp").StartChrome4URL("{""id"":""m3"",""url"":""http://demo.signage.test/m3.html"",""x"":0,""y"":0,""width"":100,""height"":100,""macrotext"":""checkbox #agree true\nalternate1\ntrigger #alt1\nalternate2\ntrigger #alt2\nalternate3\ntrigger #alt3""}")
+            PlayerHost.WaitFor(Function() Entry(host, "m3") IsNot Nothing AndAlso sent("m3").Contains("setAttribute('checked'"), "the checkbox")
+            Thread.Sleep(500)
+            Assert.Contains("fieldname.checked = true;", sent("m3"))
+            Assert.DoesNotContain("'alt", sent("m3"))
             Assert.DoesNotContain("ExecutePageMacro", host.ErrorLog())
         End Using
     End Sub

@@ -49,6 +49,11 @@ Public Class ServerTests
             PlayerHost.WaitFor(Function() If(host.Server.Data("crashreload", "dev1.log"), "").Contains("keine g"), "the error status")
             vi2vp.AddDeviceSatus("{""logmessage"":""VI 3.1""}")
             PlayerHost.WaitFor(Function() If(host.Server.Data("status", "dev1.log"), "").Contains("VI 3.1"), "the device status")
+            ' Crash details still waiting in DCR stay there when another status is sent.
+            host.Form.DCR.cr_error = "pending crash"
+            host.Form.SendStatus2CD(New Vplayer.DCRStatusJSON With {.cr_error = "update done"}).Wait()
+            Assert.Contains("update done", host.Server.Data("crashreload", "dev1.log"))
+            Assert.Equal("pending crash", host.Form.DCR.cr_error)
         End Using
     End Sub
 

@@ -94,6 +94,26 @@ Public Class WindowTests
         End Using
     End Sub
 
+    ''' <summary>StopCEF, as the restart and the update await it from any thread, returns once the browser is gone.</summary>
+    <Fact>
+    Public Sub P9_StopCEFFromAnotherThreadEndsWithTheBrowserGone()
+        Using host As New PlayerHost()
+            host.Form.StopCEF().Wait()
+            Assert.Null(host.UI(Function() host.Form.chromeBrowser))
+        End Using
+    End Sub
+
+    ''' <summary>A debug log that cannot be written leaves errors going to the error log.</summary>
+    <Fact>
+    Public Sub Rules_UnwritableDebugLogLeavesTheErrorLog()
+        Using host As New PlayerHost()
+            Directory.CreateDirectory(Path.Combine(host.Form.Player.MISErrorPath, Date.Today.ToString("yyyy-MM-dd") & "_debugInfo.txt"))
+            host.Form.WriteDebugInfo = True
+            host.Form.WriteError("debug log test")
+            Assert.Contains("debug log test", host.ErrorLog())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub P24_F1AndF6ShowTheirDialogs()
         Using host As New PlayerHost()

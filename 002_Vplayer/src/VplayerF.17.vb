@@ -216,6 +216,9 @@ Partial Public Class VplayerF
                             If selScreen Is Nothing Then
                                 ' wenn kein Screen mit DeviceName mehr gefunden wurde dann nach DeviceString suchen
                                 selScreen = confNew.allScreens.Find(Function(x) x.devicestring = screen.DeviceString)
+                                ' The monitor now sits on this connector, so its entry takes the
+                                ' connector's name, which the mode functions address.
+                                If selScreen IsNot Nothing Then selScreen.name = screen.DisplayName
                             End If
                             If selScreen IsNot Nothing Then
                                 'Bildschirm stammt ursprünglich aus der Config 

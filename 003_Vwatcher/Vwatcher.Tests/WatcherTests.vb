@@ -80,6 +80,14 @@ Public Class WatcherTests
         Assert.False(Directory.Exists(UpdateDir))
     End Sub
 
+    ''' <summary>An argument that cannot be read ends the watcher with its message and starts no player.</summary>
+    <Fact>
+    Public Sub W1_UnreadableSecondsEndTheWatcher()
+        Dim output As String = RunWatcher(FakePlayer(), "p1", "often", "false", "none", "127.0.0.1:" & FreePort())
+        Assert.Contains("Fehler in den Eingabeparametern", output)
+        Assert.False(File.Exists(Path.Combine(Root, "started.txt")))
+    End Sub
+
     <Fact>
     Public Sub W2_StartsOnePlayerPerNameWithConfigArgument()
         StartOnce("p1,,p2")
