@@ -101,7 +101,7 @@ Partial Public Class VplayerF
             If String.IsNullOrEmpty(password) Then
               loadurl = String.Format("{0}/mis.html?deviceid={1}", domain, did)
             Else
-              loadurl = String.Format("{0}/mis.html?deviceid={1}&devicepwd={2}", domain, did, password)
+              loadurl = String.Format("{0}/mis.html?deviceid={1}&devicepwd={2}", domain, did, Uri.EscapeDataString(password))
             End If
             ' ändern, aber nur für den ersten SPieler
             Player.loadurl = loadurl
