@@ -4,6 +4,14 @@ Imports Newtonsoft.Json
 Partial Public Class VplayerF
     Inherits System.Windows.Forms.Form
 
+    ''' <summary>
+    ''' True when a failed download means the server has no such file (404). The HttpRequestException
+    ''' of .NET Framework carries no status code, only its message names it.
+    ''' </summary>
+    Private Shared Function IsMissingFile(ex As Exception) As Boolean
+        Return ex.Message.Contains("404")
+    End Function
+
     Private Async Function CheckConfigVersion() As Task(Of Boolean)
 
         Dim downloadit As Boolean = False
@@ -29,9 +37,8 @@ Partial Public Class VplayerF
 
 
                 Catch ex As Exception
-                    ' Only a missing file (404) means the cloud has no config; after any other
-                    ' error the local config is not marked for upload.
-                    cloudUnreadable = Not ex.Message.Contains("404")
+                    ' After any error but a missing file the local config is not marked for upload.
+                    cloudUnreadable = Not IsMissingFile(ex)
                 End Try
 
                 Dim newconfig = CType(Nothing, ConfigData)
@@ -234,9 +241,9 @@ cosWatcher:
                         Try
                             ConfigJSON = Await client.GetStringAsync(url).ConfigureAwait(False)
                         Catch ex As Exception
-                            ' Only a missing file (404) means the cloud has no serial.json; after
-                            ' any other error the local file is used but not uploaded.
-                            cloudUnreadable = Not ex.Message.Contains("404")
+                            ' After any error but a missing file the local serial.json is used but
+                            ' not uploaded.
+                            cloudUnreadable = Not IsMissingFile(ex)
                         End Try
 
                         Dim sf As SerialFile = Nothing

@@ -65,7 +65,7 @@ Partial Public Class VplayerF
                     ' the UI thread.
                     CloudString = Await HttpClient.GetStringAsync(SliderUrl).ConfigureAwait(False)
                 Catch ex As Exception
-                    cloudUnreadable = Not ex.Message.Contains("404")
+                    cloudUnreadable = Not IsMissingFile(ex)
                 End Try
 
 

@@ -41,9 +41,8 @@ Partial Public Class VplayerF
             Try
               content = Await client.GetStringAsync(configUrl).ConfigureAwait(False)
             Catch ex As Exception
-              ' Only a missing file (404) means the server has no config; after any other error
-              ' the server's config is not overwritten below.
-              configUnreadable = Not ex.Message.Contains("404")
+              ' After any error but a missing file the server's config is not overwritten below.
+              configUnreadable = Not IsMissingFile(ex)
             End Try
 
           End If
