@@ -572,6 +572,7 @@ Partial Public Class VplayerF
     Public Function GetIP4DNSName(dnsname As String) As String
         ' Prüfen, ob der übergebene String ein DNS-Name ist
         Dim result As String = dnsname
+        Dim ping As System.Net.NetworkInformation.Ping = Nothing
 
         Try
 
@@ -584,7 +585,7 @@ Partial Public Class VplayerF
             ' Wenn es keine IP-Adresse ist, versuchen wir, den DNS-Namen in IP aufzulösen
             If Not String.IsNullOrEmpty(dnsname) AndAlso Not IPAddress.TryParse(dnsname, parsedAddress) Then
 
-                Dim ping As New System.Net.NetworkInformation.Ping()
+                ping = New System.Net.NetworkInformation.Ping()
 
                 ' Versuchen, eine IP zu erhalten
                 ' Prüfen, ob die Hostauflösung bereits in der ipaddrList gespeichert ist
@@ -659,7 +660,6 @@ Partial Public Class VplayerF
                 End If
 
                 If Not isSuccessful Then WriteError($"GetIP4DNSName: DNSName: {dnsname}, KEINE IP Adresse gefunden, die auch erfolgreich gepingt werden kann")
-                ping.Dispose()
             End If
 
         Catch ex As Exception
@@ -670,6 +670,8 @@ Partial Public Class VplayerF
                     WriteError(String.Format("{1}: Fehlermeldung: {0}", ex.Message, GetCaller("GetIP4DNSName")))
                 End If
             End If
+        Finally
+            ping?.Dispose()
         End Try
 
         Return result

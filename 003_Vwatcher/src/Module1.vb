@@ -906,6 +906,8 @@ Partial Module Module1
                         'Windows Neustarten?
                         If Not vp.VPrun Then
                             Await KillWebView2Orphans()
+                            ' Startup has rebuilt VplayerPs meanwhile and started this player anew.
+                            If Not VplayerPs.Contains(vp) Then Continue For
                             If AutoStart Then
                                 WriteError($"{Date.Now.ToString} CheckProcess: cosPlayer {vp.Playername} ist nicht mehr gestartet oder crashed. Neu starten, da Autostart gesetzt ist.", True)
                                 Dim VplayerP As VplayerP = Await StartPlayer(vp)
