@@ -7,7 +7,7 @@ public class DDCToolsTests
     private readonly DDCTools ddc = new DDCTools();
 
     [Fact]
-    public void L1_GetMonitorsListsHandlesAndDeviceNames()
+    public void GetMonitorsListsHandlesAndDeviceNames()
     {
         var monitors = ddc.GetMonitors();
         Assert.NotEmpty(monitors);
@@ -16,7 +16,7 @@ public class DDCToolsTests
     }
 
     [Fact]
-    public void L2_GetCapabilitiesReturnsTheMonitorsString()
+    public void GetCapabilitiesReturnsTheMonitorsString()
     {
         string caps = ddc.GetCapabilities(ddc.GetMonitors().First());
         Assert.StartsWith("(prot(monitor)", caps);
@@ -24,7 +24,7 @@ public class DDCToolsTests
     }
 
     [Fact]
-    public void L3_SetDDCFeatureD6SwitchesPowerAndL4ReadsIt()
+    public void SetDDCFeatureD6SwitchesPowerAndIsDDCFeatureSupportedReadsIt()
     {
         var monitor = ddc.GetMonitors().First();
         try
@@ -43,7 +43,7 @@ public class DDCToolsTests
     }
 
     [Fact]
-    public void L3_CodeThatIsNotHexFailsWithoutThrowing()
+    public void CodeThatIsNotHexFailsWithoutThrowing()
     {
         var monitor = ddc.GetMonitors().First();
         Assert.False(ddc.SetDDCFeature(monitor, "XY", 1));

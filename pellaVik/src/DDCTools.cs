@@ -32,7 +32,7 @@ namespace pellaVik
         private static extern bool GetMonitorInfo(HandleRef hmonitor, [In, Out] MonitorInfoEx info);
         [DllImport("user32", SetLastError = true)]
         private static extern bool EnumDisplayMonitors(IntPtr hdc, IntPtr lpRect, MonitorEnumProc callback, int dwData);
-        private delegate bool MonitorEnumProc(IntPtr hDesktop, IntPtr hdc, ref Rect pRect, int dwData);
+        private delegate bool MonitorEnumProc(IntPtr hMonitor, IntPtr hdc, ref Rect pRect, int dwData);
         private const int PHYSICAL_MONITOR_DESCRIPTION_SIZE = 128;
         private const int MonitorinfofPrimary = 0x00000001;
 
@@ -42,13 +42,13 @@ namespace pellaVik
             try
             {
                 EnumDisplayMonitors(IntPtr.Zero, IntPtr.Zero,
-                delegate (IntPtr hDesktop, IntPtr hdc, ref Rect prect, int d)
+                delegate (IntPtr hMonitor, IntPtr hdc, ref Rect prect, int d)
                 {
                     // EnumDisplayMonitors passes the monitor handle as its first callback argument
                     // and the device context as its second, so Desktop receives the monitor handle
                     // and the other methods pass it to the dxva2 calls. Returning true keeps the
                     // enumeration going.
-                    monitors.Add(new MonitorInfo() { Desktop = hDesktop, Handle = hdc });
+                    monitors.Add(new MonitorInfo() { Desktop = hMonitor, Handle = hdc });
                     return true;
                 }, 0);
 
@@ -131,7 +131,7 @@ namespace pellaVik
                     }
                     else
                     {
-                        WriteError(String.Format("GetMGetCapabilitiesonitors: Fehlermeldung: {0}", ex.Message));
+                        WriteError(String.Format("GetCapabilities: Fehlermeldung: {0}", ex.Message));
                     }
                 }
             }
@@ -155,7 +155,7 @@ namespace pellaVik
                 {
                     // The code is parsed as hex with no prefix, e.g. "10" gives 16. Text that is
                     // not hex throws, and the method then logs and returns false.
-                    char nCode = (char)int.Parse(code, System.Globalization.NumberStyles.HexNumber);
+                    char nCode = (char)int.Parse(code, NumberStyles.HexNumber);
                     // The return value is the native success flag. Nothing is read back to confirm
                     // the change.
                     retval = SetVCPFeature(pPhysicalMonitorArray[0].hPhysicalMonitor, nCode, val);
@@ -193,7 +193,7 @@ namespace pellaVik
                 pPhysicalMonitorArray = GetPhysicalMonitors(monitorInfo.Desktop);
                 if (pPhysicalMonitorArray != null)
                 {
-                    char nCode = (char)int.Parse(code, System.Globalization.NumberStyles.HexNumber);
+                    char nCode = (char)int.Parse(code, NumberStyles.HexNumber);
                     uint currentValue = 0;
                     uint maxValue = 0;
                     // The pointer for the code type is not requested.
@@ -310,7 +310,7 @@ namespace pellaVik
         /// Managed mirror of the Win32 MONITORINFOEX structure. Field order and sizes must match
         /// the native layout, and the device name must hold exactly 32 characters.
         /// </summary>
-        [StructLayout(LayoutKind.Sequential, Pack = 4, CharSet = System.Runtime.InteropServices.CharSet.Auto)]
+        [StructLayout(LayoutKind.Sequential, Pack = 4, CharSet = CharSet.Auto)]
         public class MonitorInfoEx {
             internal int cbSize = Marshal.SizeOf(typeof(MonitorInfoEx));
             internal Rect rcMonitor;
