@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Management
 Imports System.Windows
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports pellaVik

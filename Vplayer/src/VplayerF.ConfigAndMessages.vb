@@ -2,7 +2,6 @@ Imports System.IO
 
 Imports Newtonsoft.Json
 Imports System.Web
-Imports SharedProperties
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
 

@@ -2,7 +2,6 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Net.Http
-Imports System.Reflection.Metadata
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports Microsoft.Web.WebView2.Core

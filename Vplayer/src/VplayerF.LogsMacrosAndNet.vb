@@ -1,11 +1,9 @@
 Imports System.Dynamic
 Imports System.Reflection.Emit
 Imports System.Text.Json.Serialization
-Imports Vplayer.SharedLogic
 Imports System.Text
 Imports pellaVik
 Imports System.Threading
-Imports System.Web.WebPages
 Imports Microsoft.Web.WebView2.Core
 Imports System.Text.Json
 Imports System.Web
@@ -14,24 +12,15 @@ Imports System.IO.Ports
 Imports Microsoft.Win32
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports Ijws.Magnetic.MIP
 Imports System.Data.SqlClient
 Imports System.Net.Mail
-Imports System.ServiceProcess
 Imports System.Diagnostics.Eventing
 Imports System.Runtime.InteropServices
 Imports System.Security.Cryptography
 Imports System.Net.NetworkInformation
-Imports Vplayer.CommunicationFactory
-Imports Vplayer.V2Json
 Imports System.Drawing.Drawing2D
 Imports System.Net.Security
-Imports Org.BouncyCastle.Asn1.X9
-Imports Vplayer.MacrosHelper
-Imports System.Reflection.Metadata.Ecma335
 Imports System.Net.Http
-Imports System.Reflection.Metadata
-Imports cosPlayer
 
 
 Partial Public Class VplayerF

@@ -1,6 +1,5 @@
 Imports System.CodeDom.Compiler
 Imports System.ComponentModel
-Imports System.Configuration.ConfigurationManager
 Imports System.Data.Common
 Imports System.Diagnostics
 Imports System.Diagnostics.Eventing.Reader
@@ -13,10 +12,8 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Text.Json
 Imports System.Threading
-Imports System.Windows.Automation
 Imports System.Windows.Forms
 Imports System.Windows.Forms.ComponentModel.Com2Interop
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement
@@ -26,7 +23,6 @@ Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Win32
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports Vplayer.closePopupFFP
 
 Partial Public Class VplayerF
     Inherits System.Windows.Forms.Form

@@ -1,11 +1,8 @@
-Imports pellaVik.DDC
-Imports cosPlayer
 Imports Microsoft.VisualBasic.ApplicationServices
 Imports Microsoft.VisualBasic.Devices
 Imports Microsoft.VisualBasic.FileIO
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Configuration.ConfigurationManager
 Imports System.Data.SqlTypes
 Imports System.Diagnostics.Eventing
 Imports System.Diagnostics.Eventing.Reader
@@ -14,7 +11,6 @@ Imports System.IO.Compression
 Imports System.IO.Ports
 Imports System.Management
 Imports System.Net.Http
-Imports System.Reflection.Metadata.Ecma335
 Imports System.Resources
 Imports System.Security.Cryptography
 Imports System.Text.Json

@@ -15,7 +15,6 @@ Imports System.Runtime.CompilerServices
 Imports Microsoft.Win32
 Imports System.ComponentModel.Design
 
-Imports pellaVik.MyExt
 Imports System.Diagnostics
 
 Partial Public Class VplayerF

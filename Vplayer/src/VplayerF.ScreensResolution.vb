@@ -14,7 +14,6 @@ Imports System.Security.Cryptography
 Imports System.Windows.Forms
 Imports System.Security.Principal
 Imports pellaVik
-Imports System.Threading.Channels
 
 
 Partial Public Class VplayerF

@@ -6,7 +6,6 @@ Imports System.Management.Instrumentation
 Imports System.Net.Http.Headers
 Imports System.Net.NetworkInformation
 Imports System.Runtime.ConstrainedExecution
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Security
 Imports System.Security.Cryptography
 Imports System.Text
@@ -19,7 +18,6 @@ Imports System.IO.Compression
 Imports System.Text.Json.Serialization.Metadata
 Imports System.Diagnostics.Eventing.Reader
 Imports Microsoft.Win32
-Imports System.Drawing.Design.Behavior
 Imports Newtonsoft.Json
 
 Partial Public Class VplayerF

@@ -1,7 +1,6 @@
 Imports System.Diagnostics.CodeAnalysis
 Imports System.IO.Ports
 Imports System.Text
-Imports System.Threading.Channels
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json
 Imports System.Data.Common

@@ -1,7 +1,6 @@
 Imports System
 Imports System.Net.Http
 Imports System.Windows.Forms
-Imports System.Configuration.ConfigurationManager
 Imports System.IO.Ports
 Imports System.Management
 Imports System.Runtime
@@ -10,14 +9,12 @@ Imports System.IO
 Imports System.Security.Principal
 Imports System.Media
 Imports System.Media.SoundPlayer
-Imports System.ServiceProcess
 Imports Microsoft.VisualBasic.ApplicationServices
 Imports System.Drawing.Printing
 Imports Newtonsoft.Json
 Imports System.Security.AccessControl
 Imports System.Threading.Thread
 Imports System.ComponentModel.BackgroundWorker
-Imports com.cosplayer.VERSIONSCHECK
 Imports Microsoft.Win32.SystemEvents ' handle powermodes
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms

@@ -11,24 +11,11 @@ Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Net.NetworkInformation
 Imports System.Runtime.InteropServices
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Text
 Imports System.Windows.Forms
 Imports pellaVik
-Imports pellaVik.COM
-Imports pellaVik.DCR_Logging
-Imports pellaVik.GlobalFunctions
-Imports pellaVik.JSONDeserialization
-Imports pellaVik.JSONSerialization
-Imports pellaVik.Net
-Imports pellaVik.Reg
-Imports pellaVik.SDL
-Imports renveNo.NativeMethods
-Imports DefaultPlayer
-Imports Microsoft.Toolkit.Uwp.Notifications
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json
-Imports Vplayer.Vplayer
 
 Partial Public Class VplayerF
     Inherits Form

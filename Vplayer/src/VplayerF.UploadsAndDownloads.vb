@@ -2,18 +2,13 @@ Imports System.Net.Http
 Imports System.Net.NetworkInformation
 Imports System.Net.NetworkInformation.NetworkInterface
 Imports System.Net.Sockets
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 
 Imports System.Windows
-Imports System.Windows.Automation.Peers
-Imports System.Windows.Forms.Design.AxImporter
-Imports System.Windows.Forms.Integration
 Imports System.Windows.Forms.VisualStyles
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
-Imports Vplayer.MPlayer
 Imports Newtonsoft.Json
 Imports System.IO
 Imports System.IO.Ports
@@ -22,8 +17,6 @@ Imports System.Text
 Imports System.Windows.Forms.ListView
 Imports System.Threading.Thread
 Imports System.ComponentModel.Design
-Imports Renci
-Imports Renci.SshNet
 Imports System.Management
 Imports Newtonsoft.Json.Linq
 Imports pellaVik

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports Vplayer.ApModule
 Imports System.Runtime.CompilerServices
 Imports System.IO.Ports
 Imports System.Threading
