@@ -10,7 +10,7 @@ Public Class DisplayTests
     End Function
 
     <Fact>
-    Public Sub P6_P7_DisplayDataShowsPowerSetByDdcAndByWindows()
+    Public Sub DisplayDataShowsPowerSetByDdcAndByWindows()
         Using host As New PlayerHost(", ""OnOffDisplayProcess"":""ddc""")
             Dim vi2vp As Object = host.HostObject("vi2vp")
             Dim shown As String = DisplayData(host)
@@ -30,7 +30,7 @@ Public Class DisplayTests
 
     ''' <summary>Only -1, 1 and 2 have a DDC value (1, 4, 5); any other state sends 0.</summary>
     <Fact>
-    Public Sub Rules_SetDisplayStateMapsStatesToD6()
+    Public Sub SetDisplayStateMapsStatesToD6()
         Using host As New PlayerHost(", ""OnOffDisplayProcess"":""ddc""")
             Dim ddc As New pellaVik.DDCTools()
             Dim monitor = ddc.GetMonitors().First()
@@ -45,7 +45,7 @@ Public Class DisplayTests
 
     ''' <summary>A cloud screens.json that asks for another mode, with ForceDisplaySettings, changes the display; RestoreDisplaySettings returns to the previous mode.</summary>
     <Fact>
-    Public Sub P5_ScreensJsonModeIsAppliedAndRestored()
+    Public Sub ScreensJsonModeIsAppliedAndRestored()
         Dim screens As String = "{""version"":2,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""width"":1024,""height"":768,""bitsperpel"":32,""frequency"":60," &
             """devicemodi"":[{""id"":1,""width"":1024,""height"":768,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":60,""bitsperpel"":32}]}]}"
         Using host As New PlayerHost(", ""ForceDisplaySettings"":true", prepare:=Sub(h)
@@ -64,7 +64,7 @@ Public Class DisplayTests
 
     ''' <summary>getDMbySpecs takes the first listed mode that fits, -1 matching anything; ChangeDisplaySettings turns a landscape mode to portrait and back, applies a new mode together with a new position, and refuses a mode the adapter lacks.</summary>
     <Fact>
-    Public Sub Rules_ModeChoiceAndOrientation()
+    Public Sub ModeChoiceAndOrientation()
         Using host As New PlayerHost()
             Dim res As New Vplayer.Resolution()
             Dim name As Byte() = res.Str2ByteA("Display 0")
@@ -88,10 +88,10 @@ Public Class DisplayTests
         End Using
     End Sub
 
-    ''' <summary>P5: a stored monitor found by its description on another connector takes that connector's name, its entry is
+    ''' <summary>A stored monitor found by its description on another connector takes that connector's name, its entry is
     ''' then kept up to date from its screen, and every rewrite of screens.json keeps a backup of its own.</summary>
     <Fact>
-    Public Sub P5_StoredScreenEntryFollowsItsMonitor()
+    Public Sub StoredScreenEntryFollowsItsMonitor()
         Dim screensFile As String = Path.Combine(PlayerHost.ExeDir, "screens.json")
         Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(screensFile, "{""version"":1,""allScreens"":[{""name"":""Display 7"",""DisplayName"":""Display 7"",""devicestring"":""Stand-in monitor"",""active"":true,""boundswidth"":0}]}"))
             Dim stored = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(screensFile))("allScreens").Single()
@@ -106,7 +106,7 @@ Public Class DisplayTests
 
     ''' <summary>A stored mode that the adapter refuses is not applied: the display keeps its mode across two starts.</summary>
     <Fact>
-    Public Sub Rules_RefusedStoredModeKeepsTheCurrentMode()
+    Public Sub RefusedStoredModeKeepsTheCurrentMode()
         Dim res As New Vplayer.Resolution()
         Dim screens As String = "{""version"":1,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""modeid"":2," &
             """devicemodi"":[{""id"":1,""width"":1024,""height"":768,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":75,""bitsperpel"":32}]}]}"
@@ -122,7 +122,7 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
-    Public Sub P21_PlayerStateAndOtherPrograms()
+    Public Sub PlayerStateAndOtherPrograms()
         Using host As New PlayerHost()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             vi2vp.SetCosPlayerState("min")

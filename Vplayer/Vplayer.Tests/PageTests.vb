@@ -16,9 +16,9 @@ Public Class PageTests
         host.UI(Sub() handlers.DynamicInvoke(opener.b4url.CoreWebView2, args))
     End Sub
 
-    ''' <summary>P3: no escalation while the page answers the ping; F5 once it stops.</summary>
+    ''' <summary>No escalation while the page answers the ping; F5 once it stops.</summary>
     <Fact>
-    Public Sub P3_AliveWatchdogReloadsWhenThePageStopsAnswering()
+    Public Sub AliveWatchdogReloadsWhenThePageStopsAnswering()
         Using host As New PlayerHost(", ""MissingPongCount"":5")
             Dim vi2vp As Object = host.HostObject("vi2vp")
             host.Form.AliveTimer.Interval = 200
@@ -35,9 +35,9 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P10: a window placed by percentages; a link it opens becomes a popup entry of its own that StopPopup4ID and its close button remove; the opener's button then closes the opener.</summary>
+    ''' <summary>A window placed by percentages; a link it opens becomes a popup entry of its own that StopPopup4ID and its close button remove; the opener's button then closes the opener.</summary>
     <Fact>
-    Public Sub P10_EmbeddedWindowAndItsPopups()
+    Public Sub EmbeddedWindowAndItsPopups()
         Using host As New PlayerHost()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             vi2vp.StartChrome4URL("{""id"":""w1"",""url"":""http://demo.signage.test/w1.html"",""x"":10,""y"":25,""width"":50,""height"":50,""macrotext"":""usecloseiconwithoutback""}")
@@ -80,9 +80,9 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P10: a window whose browser never got its core is still closed, by id and by its close button.</summary>
+    ''' <summary>A window whose browser never got its core is still closed, by id and by its close button.</summary>
     <Fact>
-    Public Sub P10_WindowsWithoutBrowserCoreAreClosed()
+    Public Sub WindowsWithoutBrowserCoreAreClosed()
         Using host As New PlayerHost()
             For Each id In {"u1", "u2"}
                 Dim bare As New Vplayer.data4url With {.id = id, .MainBID = id, .url = $"http://demo.signage.test/{id}.html"}
@@ -101,9 +101,9 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P10: a popup that has loaded reloads its restartonce opener once.</summary>
+    ''' <summary>A popup that has loaded reloads its restartonce opener once.</summary>
     <Fact>
-    Public Sub P10_PopupReloadsItsRestartonceOpener()
+    Public Sub PopupReloadsItsRestartonceOpener()
         Using host As New PlayerHost()
             host.HostObject("vi2vp").StartChrome4URL("{""id"":""r1"",""url"":""http://demo.signage.test/r1.html"",""x"":0,""y"":0,""width"":50,""height"":50,""macrotext"":""usepopup restartonce""}")
             ' On its first load the window is replaced once by its own restart.
@@ -116,9 +116,9 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P11: a window's macro runs after its page has loaded; a fill that does not read back its value skips the trigger unless it ignores errors.</summary>
+    ''' <summary>A window's macro runs after its page has loaded; a fill that does not read back its value skips the trigger unless it ignores errors.</summary>
     <Fact>
-    Public Sub P11_WindowMacroRunsAfterLoad()
+    Public Sub WindowMacroRunsAfterLoad()
         Using host As New PlayerHost()
             For Each macro In {"m1|fill #user demo", "m2|IgnoreError fill #user demo"}
                 Dim id As String = macro.Split("|"c)(0)
@@ -141,7 +141,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub P13_CallsIntoThePageAreExecuted()
+    Public Sub CallsIntoThePageAreExecuted()
         Using host As New PlayerHost()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             Assert.Equal("Executed in VI", vi2vp.TriggerActioninVI("a1", "on"))
@@ -151,9 +151,9 @@ Public Class PageTests
         End Using
     End Sub
 
-    ''' <summary>P15: a screencast sends a frame per ScreenCastTimer tick until its time is used up; the page can then ask for another.</summary>
+    ''' <summary>A screencast sends a frame per ScreenCastTimer tick until its time is used up; the page can then ask for another.</summary>
     <Fact>
-    Public Sub P15_ScreencastSendsFramesUntilItsTimeIsUp()
+    Public Sub ScreencastSendsFramesUntilItsTimeIsUp()
         Using host As New PlayerHost()
             host.Form.ScreenCastDuration = 2500
             host.HostObject("vi2vp").GetScreenCast()
@@ -169,7 +169,7 @@ Public Class PageTests
 
     ''' <summary>The window flags come from macrotext; notusepopup wins over usepopup.</summary>
     <Fact>
-    Public Sub Rules_WindowFlagsFromMacrotext()
+    Public Sub WindowFlagsFromMacrotext()
         Using host As New PlayerHost()
             host.HostObject("vi2vp").StartChrome4URL("{""id"":""f1"",""url"":""http://demo.signage.test/f1.html"",""x"":0,""y"":0,""width"":10,""height"":10,""macrotext"":""usepopup notusepopup restartonce hideshowwindow""}")
             PlayerHost.WaitFor(Function() Entry(host, "f1") IsNot Nothing, "the window")
@@ -182,7 +182,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub Rules_QuerySelectors()
+    Public Sub QuerySelectors()
         Using host As New PlayerHost()
             Dim selector = Function(field As String) CStr(GetType(Vplayer.VplayerF).GetMethod("GetQuerySelector", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(host.Form, {field}))
             Assert.Equal("document.getElementById('user')", selector("#user"))
@@ -193,7 +193,7 @@ Public Class PageTests
 
     ''' <summary>addItemReportD adds the time of an item already in the day's file, and appends a new one.</summary>
     <Fact>
-    Public Sub Rules_ItemReportDMergesByDeviceAndItem()
+    Public Sub ItemReportDMergesByDeviceAndItem()
         Using host As New PlayerHost()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             Const item As String = "{""itemid"":""11111111-1111-1111-1111-111111111111"",""deviceid"":""22222222-2222-2222-2222-222222222222"",""tts"":5,""itemtitle"":""A""}"

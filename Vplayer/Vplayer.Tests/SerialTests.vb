@@ -52,7 +52,7 @@ Public Class SerialTests
 
     ''' <summary>A matching line goes to the page (target cos) or to the device that owns the target command (target local).</summary>
     <Fact>
-    Public Sub P14_LinesFromADeviceReachThePageAndOtherDevices()
+    Public Sub LinesFromADeviceReachThePageAndOtherDevices()
         Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
             Assert.Equal(3, host.Form.SerCommList.Count)
             pad.Send("BTN5")
@@ -64,7 +64,7 @@ Public Class SerialTests
 
     ''' <summary>A logging command writes its line into the day's ItemReport file.</summary>
     <Fact>
-    Public Sub P14_LoggingCommandWritesTheItemReport()
+    Public Sub LoggingCommandWritesTheItemReport()
         Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
             Dim report As String = Path.Combine(PlayerHost.ItemReportPath, Date.Now.Date.ToString("dd.MM.yyyy") & "_S.json")
             pad.Send("LIGHT")
@@ -78,7 +78,7 @@ Public Class SerialTests
 
     ''' <summary>WriteSerialCommand writes to the listed ports: start/end commands, the *52 rule, line ending, hex output.</summary>
     <Fact>
-    Public Sub P14_WriteSerialCommandWritesToTheListedPorts()
+    Public Sub WriteSerialCommandWritesToTheListedPorts()
         Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             vi2vp.WriteSerialCommand("COM8;lamp;CD")
@@ -92,7 +92,7 @@ Public Class SerialTests
 
     ''' <summary>"?" matches any one character of a line of the pattern's length; without it the match is exact.</summary>
     <Fact>
-    Public Sub Rules_ReadCommandMatching()
+    Public Sub ReadCommandMatching()
         Using pad As New Device("COM7"), lamp As New Device("COM8"), relay As New Device("COM9"), host As PlayerHost = Start()
             pad.Send("BTX5")
             pad.Send("light")

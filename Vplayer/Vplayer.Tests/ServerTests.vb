@@ -7,9 +7,9 @@ Public Class ServerTests
         Return host.Server.Data({"devices", "vp", "dev1"}.Concat(parts).ToArray())
     End Function
 
-    ''' <summary>P1: a newer cloud config.json replaces the local one and is read again; screens.json, config.json and hw.json go up.</summary>
+    ''' <summary>A newer cloud config.json replaces the local one and is read again; screens.json, config.json and hw.json go up.</summary>
     <Fact>
-    Public Sub P1_NewerCloudConfigReplacesLocalAndUploadsFollow()
+    Public Sub NewerCloudConfigReplacesLocalAndUploadsFollow()
         Using host As New PlayerHost(prepare:=Sub(h) h.Server.Put(h.Config(", ""MissingPongCount"":7").Replace("""version"":1", """version"":2"), "devices", "vp", "dev1", "config.json"))
             Assert.Equal(7, host.Form.Player.MissingPongCount)
             Assert.Contains("""MissingPongCount"": 7", File.ReadAllText(PlayerHost.ConfigFile))
@@ -21,14 +21,14 @@ Public Class ServerTests
 
     ''' <summary>A cloud config of the same version leaves the local one in place.</summary>
     <Fact>
-    Public Sub Rules_CloudConfigOfSameVersionIsNotTaken()
+    Public Sub CloudConfigOfSameVersionIsNotTaken()
         Using host As New PlayerHost(prepare:=Sub(h) h.Server.Put(h.Config(", ""MissingPongCount"":7"), "devices", "vp", "dev1", "config.json"))
             Assert.Equal(10, host.Form.Player.MissingPongCount)
         End Using
     End Sub
 
     <Fact>
-    Public Sub P15_ScreenshotButtonStoresJpeg()
+    Public Sub ScreenshotButtonStoresJpeg()
         Using host As New PlayerHost()
             host.UI(Sub() host.Form.VIDocumentReady(Nothing, EventArgs.Empty))
             host.Press(Keys.F10)
@@ -40,9 +40,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P16: errors and page status reach the server's logs.</summary>
+    ''' <summary>Errors and page status reach the server's logs.</summary>
     <Fact>
-    Public Sub P16_ErrorsAndDeviceStatusReachTheServer()
+    Public Sub ErrorsAndDeviceStatusReachTheServer()
         Using host As New PlayerHost()
             Dim vi2vp As Object = host.HostObject("vi2vp")
             vi2vp.UploadConfigFile("not an address")
@@ -57,9 +57,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P17: on the CheckScreenTimer tick, item reports of earlier days go up and are deleted; today's stays.</summary>
+    ''' <summary>On the CheckScreenTimer tick, item reports of earlier days go up and are deleted; today's stays.</summary>
     <Fact>
-    Public Sub P17_EarlierItemReportsAreUploadedAndDeleted()
+    Public Sub EarlierItemReportsAreUploadedAndDeleted()
         Dim old As String = Path.Combine(PlayerHost.ItemReportPath, "31.01.2026_T.json")
         Dim today As String = Path.Combine(PlayerHost.ItemReportPath, Date.Today.ToString("dd.MM.yyyy") & "_T.json")
         Using host As New PlayerHost(prepare:=Sub(h)
@@ -73,9 +73,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P18: UploadConfigFile puts the local config.json into the folder of the given address.</summary>
+    ''' <summary>UploadConfigFile puts the local config.json into the folder of the given address.</summary>
     <Fact>
-    Public Sub P18_UploadConfigFileStoresLocalConfig()
+    Public Sub UploadConfigFileStoresLocalConfig()
         Using host As New PlayerHost()
             host.HostObject("vi2vp").UploadConfigFile("http://demo.signage.test/devices/vp/dev1/backup/config.json")
             PlayerHost.WaitFor(Function() Cloud(host, "backup", "config.json") IsNot Nothing, "the upload")
@@ -83,9 +83,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P20: update.txt names a newer watcher; its zip is extracted, the running watcher replaced and the admins told.</summary>
+    ''' <summary>update.txt names a newer watcher; its zip is extracted, the running watcher replaced and the admins told.</summary>
     <Fact>
-    Public Sub P20_WatcherUpdateIsInstalledAndReported()
+    Public Sub WatcherUpdateIsInstalledAndReported()
         Dim watcher As Process = Nothing
         Using host As New PlayerHost(prepare:=Sub(h)
                                                   Using zip As New MemoryStream()
@@ -115,9 +115,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P20: the start after a player update tells the admins the watcher's result and then drops the status file.</summary>
+    ''' <summary>The start after a player update tells the admins the watcher's result and then drops the status file.</summary>
     <Fact>
-    Public Sub P20_NextStartReportsUpdateResultToAdmins()
+    Public Sub NextStartReportsUpdateResultToAdmins()
         Dim status As String = Path.Combine(Directory.GetParent(PlayerHost.ExeDir.TrimEnd(Path.DirectorySeparatorChar)).FullName, "update", "updatevp_status.txt")
         Using host As New PlayerHost(prepare:=Sub(h)
                                                   Directory.CreateDirectory(Path.GetDirectoryName(status))
@@ -128,9 +128,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P22: the ActionServer gets the page's arts request, the WebSocket state and the player's IP.</summary>
+    ''' <summary>The ActionServer gets the page's arts request, the WebSocket state and the player's IP.</summary>
     <Fact>
-    Public Sub P22_ActionServerIsToldStateAndAddress()
+    Public Sub ActionServerIsToldStateAndAddress()
         Using host As New PlayerHost(", ""StartWCFService"":true")
             Dim vi2vp As Object = host.HostObject("vi2vp")
             Assert.Equal("start", CType(vi2vp.GetHuthArts4VI("dev1|lights=on"), Task(Of String)).Result)
@@ -142,9 +142,9 @@ Public Class ServerTests
         End Using
     End Sub
 
-    ''' <summary>P23: GetTVID reports the remote-support id; GetMacroString reads the customer's macros; CheckNetAndURLAsync finds a page that answers.</summary>
+    ''' <summary>GetTVID reports the remote-support id; GetMacroString reads the customer's macros; CheckNetAndURLAsync finds a page that answers.</summary>
     <Fact>
-    Public Sub P23_TVIDAndMacros()
+    Public Sub TVIDAndMacros()
         Using host As New PlayerHost(prepare:=Sub(h) h.Server.Put("[{""name"":""login"",""macrotext"":""fill;#user;demo""}]", "InfoData", "cospmacros", "cospmacros.json"))
             Dim vi2vp As Object = host.HostObject("vi2vp")
             vi2vp.GetTVID("")

@@ -2,7 +2,7 @@
 Public Class WindowTests
 
     <Fact>
-    Public Sub P1_StartsFullScreenOnLoadUrlAndReportsFirstNavigation()
+    Public Sub StartsFullScreenOnLoadUrlAndReportsFirstNavigation()
         Using host As New PlayerHost()
             Assert.Equal("player0: cosPlayer: 1.0.0.0, Environment: x64, Chromium: 0.0.0.0 stand-in", host.UI(Function() host.Form.Text))
             Assert.Equal("http://demo.signage.test/mis.html?deviceid=dev1", host.UI(Function() host.Form.chromeBrowser.Source.AbsoluteUri))
@@ -14,7 +14,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P1_WithoutConfigStartsOnCdpoUrl()
+    Public Sub WithoutConfigStartsOnCdpoUrl()
         Using host As New PlayerHost(withConfig:=False)
             Assert.Equal($"http://127.0.0.1:{host.Server.Port}/initdevice.html", host.UI(Function() host.Form.chromeBrowser.Source.AbsoluteUri))
             Assert.True(String.IsNullOrEmpty(host.Form.did))
@@ -22,7 +22,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P2_F10TogglesDeveloperMode()
+    Public Sub F10TogglesDeveloperMode()
         Using host As New PlayerHost()
             host.UI(Sub() host.Form.VIDocumentReady(Nothing, EventArgs.Empty))
             host.Press(Keys.F10)
@@ -35,7 +35,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P4_GoLoadsTypedUrlAndF9ReloadsStartPage()
+    Public Sub GoLoadsTypedUrlAndF9ReloadsStartPage()
         Using host As New PlayerHost()
             host.UI(Sub() host.Form.VIDocumentReady(Nothing, EventArgs.Empty))
             host.Press(Keys.F10)
@@ -50,7 +50,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P8_F11ExitsWithoutPasswordFile()
+    Public Sub F11ExitsWithoutPasswordFile()
         Using host As New PlayerHost()
             host.Press(Keys.F11)
             PlayerHost.WaitFor(Function() host.Form.IsDisposed, "the player to close")
@@ -59,7 +59,7 @@ Public Class WindowTests
 
     ''' <summary>With password.txt, the prompt opens in its text box; a wrong or empty entry refuses F10 and F11; the right one allows them.</summary>
     <Fact>
-    Public Sub P8_PasswordFileGuardsExitAndDeveloperMode()
+    Public Sub PasswordFileGuardsExitAndDeveloperMode()
         Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "password.txt"), "secret"))
             For Each entry In {"nope", ""}
                 Dim prompt As Form = host.PressForDialog(Keys.F11)
@@ -82,7 +82,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P9_StartAfterClearCacheDeletesTheCache()
+    Public Sub StartAfterClearCacheDeletesTheCache()
         Dim cacheFile As String = Path.Combine(Directory.GetParent(PlayerHost.ExeDir.TrimEnd(Path.DirectorySeparatorChar)).FullName, "player0", "Cache", "old.bin")
         Using host As New PlayerHost(prepare:=Sub(h)
                                                   File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "clearcache.txt"), "")
@@ -96,7 +96,7 @@ Public Class WindowTests
 
     ''' <summary>StopCEF, as the restart and the update await it from any thread, returns once the browser is gone.</summary>
     <Fact>
-    Public Sub P9_StopCEFFromAnotherThreadEndsWithTheBrowserGone()
+    Public Sub StopCEFFromAnotherThreadEndsWithTheBrowserGone()
         Using host As New PlayerHost()
             host.Form.StopCEF().Wait()
             Assert.Null(host.UI(Function() host.Form.chromeBrowser))
@@ -105,7 +105,7 @@ Public Class WindowTests
 
     ''' <summary>A debug log that cannot be written leaves errors going to the error log.</summary>
     <Fact>
-    Public Sub Rules_UnwritableDebugLogLeavesTheErrorLog()
+    Public Sub UnwritableDebugLogLeavesTheErrorLog()
         Using host As New PlayerHost()
             Directory.CreateDirectory(Path.Combine(host.Form.Player.MISErrorPath, Date.Today.ToString("yyyy-MM-dd") & "_debugInfo.txt"))
             host.Form.WriteDebugInfo = True
@@ -115,7 +115,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub P24_F1AndF6ShowTheirDialogs()
+    Public Sub F1AndF6ShowTheirDialogs()
         Using host As New PlayerHost()
             Dim help As Form = host.PressForDialog(Keys.F1)
             Assert.Equal("ShortKey Belegung", help.Text)
@@ -130,7 +130,7 @@ Public Class WindowTests
 
     ''' <summary>ReadConfigFile: the device name is read up to the next parameter; entries of clas are trimmed.</summary>
     <Fact>
-    Public Sub Rules_ConfigDeviceNameAndTrimmedArguments()
+    Public Sub ConfigDeviceNameAndTrimmedArguments()
         Using host As New PlayerHost(prepare:=Sub(h) File.WriteAllText(PlayerHost.ConfigFile, h.Config(", ""clas"":[{""parameter"":"" --lang "",""value"":"" de ""}]").Replace("deviceid=dev1", "devicename=screen1&cursor=true")))
             Assert.Equal("screen1", host.Form.Devicename)
             Assert.True(String.IsNullOrEmpty(host.Form.did))
