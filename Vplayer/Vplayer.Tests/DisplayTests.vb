@@ -49,6 +49,7 @@ Public Class DisplayTests
         Dim screens As String = "{""version"":2,""allScreens"":[{""name"":""Display 0"",""devicestring"":""Stand-in monitor"",""active"":true,""width"":1024,""height"":768,""bitsperpel"":32,""frequency"":60," &
             """devicemodi"":[{""id"":1,""width"":1024,""height"":768,""frequency"":60,""bitsperpel"":32},{""id"":2,""width"":1280,""height"":720,""frequency"":60,""bitsperpel"":32}]}]}"
         Using host As New PlayerHost(", ""ForceDisplaySettings"":true", prepare:=Sub(h)
+                                                                              Call New Vplayer.Resolution().ChangeDisplaySettings(New Vplayer.hwscreen With {.name = "Display 0"}, New Vplayer.deviceMode With {.width = 1280, .height = 720, .frequency = 60, .bitsperpel = 32}, True)
                                                                               h.Server.Put(screens, "devices", "vp", "dev1", "screens.json")
                                                                               File.WriteAllText(Path.Combine(PlayerHost.ExeDir, "screens.json"), screens.Replace("""version"":2", """version"":1").Replace("""width"":1024,""height"":768,""bitsperpel""", """width"":1280,""height"":720,""bitsperpel"""))
                                                                           End Sub)
