@@ -346,7 +346,7 @@ Public Class SerComm
                 ' Only an input of the pattern's length can match.
                 Dim hasfalse As Boolean = inarr.Length <> rdarr.Length
                 For i As Integer = 0 To Math.Min(inarr.Length, rdarr.Length) - 1
-                    If (CStr(rdarr(i))) = "?" Then
+                    If rdarr(i) = "?"c Then
 
                     Else
                         If inarr(i).Equals(rdarr(i)) = False Then

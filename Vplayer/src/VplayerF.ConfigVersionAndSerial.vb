@@ -41,7 +41,7 @@ Partial Public Class VplayerF
                     cloudUnreadable = Not IsMissingFile(ex)
                 End Try
 
-                Dim newconfig = CType(Nothing, ConfigData)
+                Dim newconfig As ConfigData = Nothing
                 If String.IsNullOrEmpty(ConfigJSON) = False Then
                     newconfig = JsonConvert.DeserializeObject(Of ConfigData)(ConfigJSON)
                     If newconfig IsNot Nothing Then
@@ -219,7 +219,7 @@ cosWatcher:
                     Using client = GetHTTPClient(), ht As New HttpResponseMessage
                         Dim down As Boolean = False
                         Dim fromCloud As Boolean = False
-                        Dim isinital As Boolean = False
+                        Dim isinitial As Boolean = False
 
                         Dim sfile As New SerialFile
                         Dim sfExist As Boolean = False
@@ -256,7 +256,7 @@ cosWatcher:
                                 WriteError($"CheckStartSerial: serial.json der Cloud ist ungültig: {ex.Message}")
                             End Try
                             If sf IsNot Nothing Then
-                                isinital = True
+                                isinitial = True
                                 If sfExist = True Then
                                     If sfile.version < sf.version Then
                                         down = False
@@ -281,7 +281,7 @@ cosWatcher:
                             fromCloud = False
                         End If
 
-                        If isinital = True Then
+                        If isinitial = True Then
                             If down = True Then
 
                                 Await UploadConfig_Serial(sfile)

@@ -15,7 +15,7 @@ Partial Public Class VplayerF
     Public Async Function MakeCosUpdate(parameter As String) As Task
 
         Try
-            Dim directudateall As Boolean = False
+            Dim directupdateall As Boolean = False
 
             If Not Player.loadurl?.ToLower.StartsWith("https://cdpo") AndAlso
                 Not String.IsNullOrEmpty(did) Then
@@ -41,7 +41,7 @@ Partial Public Class VplayerF
                         If parts.Length > 1 Then
                             local_url_cosUpdate = parts(0).Trim(""""c).Trim()
                             If parts(1).Trim().ToLower() = "true" Then
-                                directudateall = True
+                                directupdateall = True
                             End If
                         Else
                             ' Nur URL
@@ -78,7 +78,7 @@ Partial Public Class VplayerF
                         If vificosw IsNot Nothing Then
                             Dim currentversion As String = vificosw.FileVersion
 
-                            If String.Compare(currentversion, updateInfo.coswatcher.version, True) = 0 AndAlso Not directudateall Then
+                            If String.Compare(currentversion, updateInfo.coswatcher.version, True) = 0 AndAlso Not directupdateall Then
                                 Dim dcrstat As New DCRStatusJSON With {
                                     .cr_error = $"MakeCosUpdate: cosWatcher: Die aktuelle Version {currentversion} ist identisch mit der Update Version {updateInfo.coswatcher.version}. Update wird nicht durchgeführt",
                                     .cr_errortimestamp = System.DateTime.Now.ToString
@@ -129,7 +129,7 @@ Partial Public Class VplayerF
                         End If
                         Dim currentversion As String = vificosp.FileVersion
 
-                        If String.Compare(currentversion, updateInfo.cosplayer.version, True) = 0 AndAlso Not directudateall Then
+                        If String.Compare(currentversion, updateInfo.cosplayer.version, True) = 0 AndAlso Not directupdateall Then
                             Dim dcrstat As New DCRStatusJSON With {
                                 .cr_error = $"MakeCosUpdate: cosPlayer: Die aktuelle Version {currentversion} ist identisch mit der Update Version {updateInfo.cosplayer.version}. Update wird nicht durchgeführt",
                                 .cr_errortimestamp = System.DateTime.Now.ToString

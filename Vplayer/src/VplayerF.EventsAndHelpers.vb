@@ -34,7 +34,7 @@ Partial Public Class VplayerF
                         LoadURL(Nothing)
                     Case Keys.F10 ' Alles starten: chkConnection, ggf. Watchdog
                         ' isShutdown is cleared whether or not AllowShutdown permits the toggle.
-                        If AllowShutdown() Then SetActicate("toggle")
+                        If AllowShutdown() Then SetActivate("toggle")
                         isShutdown = False
                     Case Keys.F11 'Beenden Taste
                         ExitB_Click(Nothing, Nothing)
@@ -266,7 +266,7 @@ Partial Public Class VplayerF
             ' Order: activate first, then clear PlayerIsStarting, then pass LogSeverity to the
             ' page as a quoted string argument.
             DebugWrite("VIDocumentReady", "Event erhalten --> Aktivieren")
-            SetActicate("true")
+            SetActivate("true")
             PlayerIsStarting = False
             ExecuteJSinMainUI(chromeBrowser, $"DebugLevelFromVP('{Player.LogSeverity}');")
 
@@ -729,7 +729,7 @@ Partial Public Class VplayerF
     End Sub
 
     Private Sub ActivateB_Click(sender As Object, e As EventArgs) Handles ActivateB.Click
-        SetActicate("true")
+        SetActivate("true")
     End Sub
 
     Private Sub ResetB_Click(sender As Object, e As EventArgs) Handles ResetB.Click

@@ -181,7 +181,7 @@ Partial Public Class VplayerF
         ' 1.2 alone.
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
     End Sub
-    Public Sub SetActicate(todo As String)
+    Public Sub SetActivate(todo As String)
         Try
             ' The comparisons are case-sensitive and exact. Any other value, including Nothing,
             ' changes nothing. The Task Manager is only switched when enadisaTaskManager is set.

@@ -59,7 +59,7 @@ Partial Public Class VplayerF
               If Not mwh.Equals(IntPtr.Zero) Then
                 ' With ShowWindowAsync, 1 shows the window normally and 2 minimizes it. The same
                 ' values are used for the watcher window elsewhere in this class.
-                ShowWindowAsync(mwh, 1)
+                ShowWindowAsync(mwh, SW_SHOWNORMAL)
               End If
             End If
             ' This blocks the UI thread until the screens are set. The reload below therefore
@@ -74,7 +74,7 @@ Partial Public Class VplayerF
             If prcs.Count > 0 AndAlso mode.ToLower = "keep" Then
               If bshow Then
                 For Each p In prcs
-                  ShowWindowAsync(p.MainWindowHandle, 2)
+                  ShowWindowAsync(p.MainWindowHandle, SW_SHOWMINIMIZED)
                 Next
               End If
             End If
@@ -113,7 +113,7 @@ Partial Public Class VplayerF
               If prcs IsNot Nothing AndAlso prcs.Count > 0 AndAlso Not prcs.FirstOrDefault.HasExited Then
                 Dim mwh As IntPtr = prcs.FirstOrDefault.MainWindowHandle
                 If Not mwh.Equals(IntPtr.Zero) Then
-                  ShowWindowAsync(mwh, 2)
+                  ShowWindowAsync(mwh, SW_SHOWMINIMIZED)
                 End If
               End If
               Me.WindowState = FormWindowState.Minimized
@@ -127,7 +127,7 @@ Partial Public Class VplayerF
               If prcs IsNot Nothing AndAlso prcs.Count > 0 AndAlso Not prcs.FirstOrDefault.HasExited Then
                 Dim mwh As IntPtr = prcs.FirstOrDefault.MainWindowHandle
                 If Not mwh.Equals(IntPtr.Zero) Then
-                  ShowWindowAsync(mwh, 1)
+                  ShowWindowAsync(mwh, SW_SHOWNORMAL)
                 End If
               End If
             Case "maxf5"
@@ -137,7 +137,7 @@ Partial Public Class VplayerF
               If prcs IsNot Nothing AndAlso prcs.Count > 0 AndAlso Not prcs.FirstOrDefault.HasExited Then
                 Dim mwh As IntPtr = prcs.FirstOrDefault.MainWindowHandle
                 If Not mwh.Equals(IntPtr.Zero) Then
-                  ShowWindowAsync(mwh, 1)
+                  ShowWindowAsync(mwh, SW_SHOWNORMAL)
                 End If
               End If
             Case "killme"

@@ -365,7 +365,7 @@ Partial Public Class VplayerF
 
 
                                         Dim modeChange As Boolean = False
-                                        Dim posChoange As Boolean = False
+                                        Dim posChange As Boolean = False
                                         ' Orientation and position changes are found only by
                                         ' comparing the local file's entry with the cloud file's
                                         ' entry for this display name. Without a parsed cloud
@@ -383,7 +383,7 @@ Partial Public Class VplayerF
                                                         End If
 
                                                         If confScreen.x <> cloudScreen.x OrElse confScreen.y <> cloudScreen.y Then
-                                                            posChoange = True
+                                                            posChange = True
                                                         End If
                                                     End If
                                                 End If
@@ -401,7 +401,7 @@ Partial Public Class VplayerF
                                             Dim selMode As deviceMode
                                             selMode = selScreen.devicemodi.Find(Function(x) x.width = selScreen.width AndAlso x.height = selScreen.height AndAlso x.bitsperpel = selScreen.bitsperpel AndAlso x.frequency = selScreen.frequency)
                                             If selMode IsNot Nothing Then
-                                                Dim chdisp As Resolution.DISP_CHANGE = res.ChangeDisplaySettings(selScreen, selMode, selScreen.landscape, posChoange)
+                                                Dim chdisp As Resolution.DISP_CHANGE = res.ChangeDisplaySettings(selScreen, selMode, selScreen.landscape, posChange)
                                                 If chdisp <> Resolution.DISP_CHANGE.NoChangeNeeded AndAlso chdisp <> Resolution.DISP_CHANGE.Successful Then
                                                     If chdisp = Resolution.DISP_CHANGE.Restart Then
                                                         WriteError($"CheckSetScreensResolution: Das Setzen der ResolutionID: {selScreen.modeid.ToString} für Display: {selScreen.devicename}, DisplayID: {selScreen.name} war erfolgreich, aber ein Restart ist notwendig")
@@ -575,7 +575,7 @@ Partial Public Class VplayerF
                                                 Else
                                                     'Der in der config aufgeführte Modus ist ein gültiger Modus und kann gesetzt werden.
 
-                                                    If posChoange Then
+                                                    If posChange Then
                                                         ' On a position difference the stored mode is
                                                         ' applied together with the position first. The same
                                                         ' mode is then applied again below with the position
@@ -584,7 +584,7 @@ Partial Public Class VplayerF
                                                         selModePos = selScreen.devicemodi.Find(Function(x) x.id = selScreen.modeid)
                                                         If selModePos IsNot Nothing Then
 
-                                                            Dim chdisp1 As Resolution.DISP_CHANGE = res.ChangeDisplaySettings(selScreen, selModePos, selScreen.landscape, posChoange)
+                                                            Dim chdisp1 As Resolution.DISP_CHANGE = res.ChangeDisplaySettings(selScreen, selModePos, selScreen.landscape, posChange)
                                                             If chdisp1 <> Resolution.DISP_CHANGE.NoChangeNeeded AndAlso chdisp1 <> Resolution.DISP_CHANGE.Successful Then
                                                                 If chdisp1 = Resolution.DISP_CHANGE.Restart Then
                                                                     WriteError($"CheckSetScreensResolution: Das Setzen der ResolutionID: {selScreen.modeid.ToString} für Display: {selScreen.devicename}, DisplayID: {selScreen.name} war erfolgreich, aber ein Restart ist notwendig")

@@ -22,7 +22,7 @@ Partial Public Class VplayerF
                 Dim d As New StopBrowserDelegate(AddressOf StopBrowser)
                 Await CType(Invoke(d), Task)
             Else
-                SetActicate("false")
+                SetActivate("false")
                 ' Awaiting the delay returns control to the message loop; the rest of the method
                 ' then resumes on the UI thread.
                 Await Task.Delay(2000)

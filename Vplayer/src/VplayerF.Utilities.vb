@@ -370,7 +370,7 @@ Partial Public Class VplayerF
                             Thread.Sleep(1000)
                             Dim hnd = p.MainWindowHandle
                             If Not hnd.Equals(IntPtr.Zero) Then
-                                ShowWindowAsync(hnd, 3)
+                                ShowWindowAsync(hnd, SW_SHOWMAXIMIZED)
                             End If
                         End If
                     End If
@@ -381,17 +381,17 @@ Partial Public Class VplayerF
                         If myProcs IsNot Nothing AndAlso myProcs.Count > 0 AndAlso Not myProcs.FirstOrDefault().HasExited Then
                             Dim hnd = myProcs.FirstOrDefault().MainWindowHandle
                             If Not hnd.Equals(IntPtr.Zero) Then
-                                ShowWindowAsync(hnd, 2)
+                                ShowWindowAsync(hnd, SW_SHOWMINIMIZED)
                             End If
                         End If
                         If procs.Count > 0 AndAlso mode.ToLower = "keep" Then
                             If ShS Then
                                 For Each proc In procs
-                                    ShowWindowAsync(proc.MainWindowHandle, 3)
+                                    ShowWindowAsync(proc.MainWindowHandle, SW_SHOWMAXIMIZED)
                                 Next
                             Else
                                 For Each proc In procs
-                                    ShowWindowAsync(proc.MainWindowHandle, 1)
+                                    ShowWindowAsync(proc.MainWindowHandle, SW_SHOWNORMAL)
                                 Next
                             End If
                         End If
