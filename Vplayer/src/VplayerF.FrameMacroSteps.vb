@@ -22,7 +22,7 @@ Partial Public Class VplayerF
                 ' JavaScript expression that yields the element.
                 Dim newfield As String = Me.GetQuerySelector(field)
 
-                Dim js5 As String = "
+                Dim checkScript As String = "
                      (function() {
                         var fieldname = " & newfield & ";
                         if (fieldname && fieldname !== undefined) { return true}
@@ -31,7 +31,7 @@ Partial Public Class VplayerF
 
                 ' This first script only checks that the element exists, so a missing field is
                 ' logged and skipped before anything is typed.
-                Dim resultField As String = Await b4u.ExecuteScriptAsync(js5)
+                Dim resultField As String = Await b4u.ExecuteScriptAsync(checkScript)
 
                 If Me.convertExecuteScriptResponse(resultField).ToLower = "cosfalse" Then
                     Me.DebugWrite(GetCaller, $"execute Error Check Field: {field}, value: {value}")
@@ -39,12 +39,12 @@ Partial Public Class VplayerF
                     Exit Try
                 End If
 
-                Dim ran5 As New Random()
+                Dim rnd As New Random()
                 ' The script variable name becomes "event" plus 0 to 9999, for example
                 ' "event4217".
-                Dim suffix5 As Integer = ran5.Next(10000)
+                Dim suffix As Integer = rnd.Next(10000)
 
-                Dim eventname5 As String = "event" & suffix5.ToString
+                Dim eventname As String = "event" & suffix.ToString
 
                 ' Doubled backslashes collapse to one, then serialization makes a quoted and
                 ' escaped JavaScript string literal. For example a\\b becomes a\b, which is
@@ -55,26 +55,26 @@ Partial Public Class VplayerF
                 ' focus must come before insertText, which acts on the focused editable element
                 ' and raises input events as typing would. The following assignment sets the final
                 ' value even if the text was inserted next to existing content.
-                Dim js6 As String = "
+                Dim actionScript As String = "
                         (function() {
                             var fieldname = " & newfield & ";
                             fieldname.focus();
                             document.execCommand('insertText', false, " & jsValue & ");
                             fieldname.value = " & jsValue & ";
-                            var " & eventname5 & " = new Event('change');
-                            fieldname.dispatchEvent(" & eventname5 & ");
+                            var " & eventname & " = new Event('change');
+                            fieldname.dispatchEvent(" & eventname & ");
                             return fieldname.value
                         })();"
 
-                Dim resultStart As String = Await b4u.ExecuteScriptAsync(js6)
+                Dim resultStart As String = Await b4u.ExecuteScriptAsync(actionScript)
 
-                Dim result4 As String = Me.convertExecuteScriptResponse(resultStart)
+                Dim result As String = Me.convertExecuteScriptResponse(resultStart)
 
-                If result4 <> "cosfalse" Then
+                If result <> "cosfalse" Then
 
                     ' The read-back is compared with the value after the same backslash collapse
                     ' that was sent to the page.
-                    If result4.ToLower = "true" OrElse result4 = value.Replace("\\", "\") Then
+                    If result.ToLower = "true" OrElse result = value.Replace("\\", "\") Then
                         res = True
                     Else
                         res = False
@@ -114,51 +114,51 @@ Partial Public Class VplayerF
 
                 Dim newfield As String = Me.GetQuerySelector(field)
 
-                Dim js5 As String = "
+                Dim checkScript As String = "
                      (function() {
                         var fieldname = " & newfield & ";
                         if (fieldname && fieldname !== undefined) { return true}
                         else {return false};
                     })();"
 
-                Dim resultField As String = Await b4u.ExecuteScriptAsync(js5)
+                Dim resultField As String = Await b4u.ExecuteScriptAsync(checkScript)
 
                 If Me.convertExecuteScriptResponse(resultField).ToLower = "cosfalse" Then
                     Me.DebugWrite(GetCaller, $"execute Error Check Field: {field}, value: {value}")
                     Exit Try
                 End If
 
-                Dim ran5 As New Random()
-                Dim suffix5 As Integer = ran5.Next(10000)
+                Dim rnd As New Random()
+                Dim suffix As Integer = rnd.Next(10000)
 
-                Dim eventname5 As String = "event" & suffix5.ToString
+                Dim eventname As String = "event" & suffix.ToString
 
-                Dim js6 As String = ""
+                Dim actionScript As String = ""
 
                 If value.ToLower = "false" Then
-                    js6 = "
+                    actionScript = "
                                 (function() {
                                     var fieldname = " & newfield & ";
                                     fieldname.removeAttribute('checked');
                                     fieldname.checked = false;
-                                    var " & eventname5 & " = new Event('change');
-                                    fieldname.dispatchEvent(" & eventname5 & ");
+                                    var " & eventname & " = new Event('change');
+                                    fieldname.dispatchEvent(" & eventname & ");
                                     return fieldname.value
                                 })();"
 
                 Else
-                    js6 = "
+                    actionScript = "
                                 (function() {
                                     var fieldname = " & newfield & ";
                                     fieldname.setAttribute('checked', 'checked');
                                     fieldname.checked = true;
-                                    var " & eventname5 & " = new Event('change');
-                                    fieldname.dispatchEvent(" & eventname5 & ");
+                                    var " & eventname & " = new Event('change');
+                                    fieldname.dispatchEvent(" & eventname & ");
                                     return fieldname.value
                                 })();"
                 End If
 
-                Dim resultStart As String = Await b4u.ExecuteScriptAsync(js6)
+                Dim resultStart As String = Await b4u.ExecuteScriptAsync(actionScript)
 
                 ' Success here only means the script did not produce the failure marker. The
                 ' checked state is not read back.
@@ -196,46 +196,46 @@ Partial Public Class VplayerF
 
                 Dim newfield As String = Me.GetQuerySelector(field)
 
-                Dim js5 As String = "
+                Dim checkScript As String = "
                      (function() {
                         var fieldname = " & newfield & ";
                         if (fieldname && fieldname !== undefined) { return true}
                         else {return false};
                     })();"
 
-                Dim resultField As String = Await b4u.ExecuteScriptAsync(js5)
+                Dim resultField As String = Await b4u.ExecuteScriptAsync(checkScript)
 
                 If Me.convertExecuteScriptResponse(resultField).ToLower = "cosfalse" Then
                     Me.DebugWrite(GetCaller, $"execute Error Check Field: {field}, value: {value}")
                     Exit Try
                 End If
 
-                Dim ran5 As New Random()
-                Dim suffix5 As Integer = ran5.Next(10000)
+                Dim rnd As New Random()
+                Dim suffix As Integer = rnd.Next(10000)
 
-                Dim eventname5 As String = "event" & suffix5.ToString
+                Dim eventname As String = "event" & suffix.ToString
 
                 Dim jsValue As String = JsonSerializer.Serialize(value.Replace("\\", "\"))
 
-                Dim js6 As String = "
+                Dim actionScript As String = "
                         (function() {
                             var fieldname = " & newfield & ";
                             fieldname.value = " & jsValue & ";
-                            var " & eventname5 & " = new Event('change');
-                            fieldname.dispatchEvent(" & eventname5 & ");
+                            var " & eventname & " = new Event('change');
+                            fieldname.dispatchEvent(" & eventname & ");
                             return fieldname.value
                         })();"
 
-                Dim resultStart As String = Await b4u.ExecuteScriptAsync(js6)
+                Dim resultStart As String = Await b4u.ExecuteScriptAsync(actionScript)
 
-                Dim result4 As String = Me.convertExecuteScriptResponse(resultStart)
+                Dim result As String = Me.convertExecuteScriptResponse(resultStart)
 
-                If result4 <> "cosfalse" Then
+                If result <> "cosfalse" Then
 
                     ' If no option matches, the DOM leaves the select with no valid value, the
                     ' read-back differs and the result is False. An empty requested value is the
                     ' exception.
-                    If result4 = value.Replace("\\", "\") Then
+                    If result = value.Replace("\\", "\") Then
                         res = True
                     Else
                         res = False
@@ -274,29 +274,29 @@ Partial Public Class VplayerF
 
                 Dim newfield As String = Me.GetQuerySelector(field)
 
-                Dim js5 As String = "
+                Dim checkScript As String = "
                      (function() {
                         var fieldname = " & newfield & ";
                         if (fieldname && fieldname !== undefined) { return true}
                         else {return false};
                     })();"
 
-                Dim resultField As String = Await b4u.ExecuteScriptAsync(js5)
+                Dim resultField As String = Await b4u.ExecuteScriptAsync(checkScript)
 
                 If Me.convertExecuteScriptResponse(resultField).ToLower = "cosfalse" Then
                     Me.DebugWrite(GetCaller, $"execute Error Check Field: {field}")
                     Exit Try
                 End If
 
-                Dim js6 As String = "
+                Dim actionScript As String = "
                             (function() {
                                  " & newfield & ".click();
                             })();"
 
-                Dim resultStart As String = Await b4u.ExecuteScriptAsync(js6)
+                Dim resultStart As String = Await b4u.ExecuteScriptAsync(actionScript)
 
-                Dim result4 As String = Me.convertExecuteScriptResponse(resultStart)
-                If result4 <> "cosfalse" Then
+                Dim result As String = Me.convertExecuteScriptResponse(resultStart)
+                If result <> "cosfalse" Then
                     res = True
                 Else
                     Me.DebugWrite(GetCaller, $"execute Error Script Field: {field}")

@@ -162,7 +162,7 @@ Partial Public Class VplayerF
                         Try
                             ' In the DEVMODE orientation field, 1 and 3 are the 90° and 270°
                             ' rotations, so these count as portrait; 0 and 2 count as landscape.
-                            If orig_dev_data.dmDisplayOrientation = 1 OrElse orig_dev_data.dmDisplayOrientation = 3 Then
+                            If orig_dev_data.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                 screen.landscape = False
                             Else
                                 screen.landscape = True
@@ -318,7 +318,7 @@ Partial Public Class VplayerF
                                         Dim orig_dev_data1 As Devmode
                                         orig_dev_data1 = res.GetDisplayData(selScreen.name)
                                         Try
-                                            If orig_dev_data1.dmDisplayOrientation = 1 OrElse orig_dev_data1.dmDisplayOrientation = 3 Then
+                                            If orig_dev_data1.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data1.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                                 selScreen.landscape = False
                                             Else
                                                 selScreen.landscape = True
@@ -461,7 +461,7 @@ Partial Public Class VplayerF
                                                 Dim orig_dev_data5 As Devmode
                                                 orig_dev_data5 = res.GetDisplayData(selScreen.name)
                                                 Try
-                                                    If orig_dev_data5.dmDisplayOrientation = 1 OrElse orig_dev_data5.dmDisplayOrientation = 3 Then
+                                                    If orig_dev_data5.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data5.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                                         selScreen.landscape = False
                                                     Else
                                                         selScreen.landscape = True
@@ -544,7 +544,7 @@ Partial Public Class VplayerF
                                                     Dim orig_dev_data3 As Devmode
                                                     orig_dev_data3 = res.GetDisplayData(selScreen.name)
                                                     Try
-                                                        If orig_dev_data3.dmDisplayOrientation = 1 OrElse orig_dev_data3.dmDisplayOrientation = 3 Then
+                                                        If orig_dev_data3.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data3.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                                             selScreen.landscape = False
                                                         Else
                                                             selScreen.landscape = True
@@ -623,7 +623,7 @@ Partial Public Class VplayerF
                                                 Dim orig_dev_data4 As Devmode
                                                 orig_dev_data4 = res.GetDisplayData(selScreen.name)
                                                 Try
-                                                    If orig_dev_data4.dmDisplayOrientation = 1 OrElse orig_dev_data4.dmDisplayOrientation = 3 Then
+                                                    If orig_dev_data4.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data4.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                                         selScreen.landscape = False
                                                     Else
                                                         selScreen.landscape = True
@@ -707,7 +707,7 @@ Partial Public Class VplayerF
                                 Dim orig_dev_data0 As Devmode
                                 orig_dev_data0 = res.GetDisplayData(neuScreen.name)
                                 Try
-                                    If orig_dev_data0.dmDisplayOrientation = 1 OrElse orig_dev_data0.dmDisplayOrientation = 3 Then
+                                    If orig_dev_data0.dmDisplayOrientation = RotateFlipType.Rotate90FlipNone OrElse orig_dev_data0.dmDisplayOrientation = RotateFlipType.Rotate270FlipNone Then
                                         neuScreen.landscape = False
                                     Else
                                         neuScreen.landscape = True
