@@ -73,7 +73,7 @@ Public Class WatcherTests
     End Sub
 
     <Fact>
-    Public Sub W1_FewerThanSixArgumentsPrintsUsage()
+    Public Sub FewerThanSixArgumentsPrintsUsage()
         Dim output As String = RunWatcher("a", "b", "c")
         Assert.Contains("6 Eingabeparameter werden benötigt.", output)
         Assert.Contains("8.: (optional)", output)
@@ -82,14 +82,14 @@ Public Class WatcherTests
 
     ''' <summary>An argument that cannot be read ends the watcher with its message and starts no player.</summary>
     <Fact>
-    Public Sub W1_UnreadableSecondsEndTheWatcher()
+    Public Sub UnreadableSecondsEndTheWatcher()
         Dim output As String = RunWatcher(FakePlayer(), "p1", "often", "false", "none", "127.0.0.1:" & FreePort())
         Assert.Contains("Fehler in den Eingabeparametern", output)
         Assert.False(File.Exists(Path.Combine(Root, "started.txt")))
     End Sub
 
     <Fact>
-    Public Sub W2_StartsOnePlayerPerNameWithConfigArgument()
+    Public Sub StartsOnePlayerPerNameWithConfigArgument()
         StartOnce("p1,,p2")
         Dim started As String() = File.ReadAllLines(Path.Combine(Root, "started.txt"))
         Dim config As String = Path.Combine(Root, "config.json")
@@ -100,7 +100,7 @@ Public Class WatcherTests
 
     ''' <summary>The clock comes from the cd host's GetDateTime and is set through SetSystemTime before the players start.</summary>
     <Fact>
-    Public Sub W2_SetsTheClockFromTheCdHost()
+    Public Sub SetsTheClockFromTheCdHost()
         Dim port As Integer = FreePort()
         Dim data As String = Path.Combine(Root, "cd")
         Directory.CreateDirectory(data)
@@ -117,9 +117,9 @@ Public Class WatcherTests
         End Using
     End Sub
 
-    ''' <summary>W3: a window counts as top-most once it is the one brought to the front.</summary>
+    ''' <summary>A window counts as top-most once it is the one brought to the front.</summary>
     <Fact>
-    Public Sub W3_IsTopMostAfterMakeTopMost()
+    Public Sub IsTopMostAfterMakeTopMost()
         Dim watcher As Type = Reflection.Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cosWatcher.exe")).GetType("Vwatcher.Module1")
         Dim isTopMost = Function(h As Integer) CBool(watcher.GetMethod("IsTopMost").Invoke(Nothing, {New IntPtr(h)}))
         watcher.GetMethod("MakeTopMost").Invoke(Nothing, {New IntPtr(4711)})
@@ -129,7 +129,7 @@ Public Class WatcherTests
     End Sub
 
     <Fact>
-    Public Sub W4_StagedUpdateIsCopiedIntoExeFolder()
+    Public Sub StagedUpdateIsCopiedIntoExeFolder()
         File.WriteAllText(Path.Combine(BinDir, "cosPlayer.exe"), "old")
         StageUpdate(Date.Now, "cosPlayer.exe", Path.Combine("sub", "lib.dll"))
         StartOnce()
@@ -143,7 +143,7 @@ Public Class WatcherTests
     End Sub
 
     <Fact>
-    Public Sub W4_StaleMarkerIsDeletedAndInstallsNothing()
+    Public Sub StaleMarkerIsDeletedAndInstallsNothing()
         StageUpdate(Date.Now.AddMinutes(-16), "cosPlayer.exe")
         StartOnce()
         Assert.False(File.Exists(Path.Combine(BinDir, "cosPlayer.exe")))
@@ -152,7 +152,7 @@ Public Class WatcherTests
     End Sub
 
     <Fact>
-    Public Sub W4_FailedCopyIsRolledBack()
+    Public Sub FailedCopyIsRolledBack()
         File.WriteAllText(Path.Combine(BinDir, "a.txt"), "old")
         ' A folder (holding a file of that name) where the update puts b.txt makes that copy fail.
         Directory.CreateDirectory(Path.Combine(BinDir, "b.txt"))
@@ -165,7 +165,7 @@ Public Class WatcherTests
     End Sub
 
     <Fact>
-    Public Sub W5_ErrorLogIsWrittenAndKeptAtFiftyFiles()
+    Public Sub ErrorLogIsWrittenAndKeptAtFiftyFiles()
         Dim errorDir As String = Path.Combine(Root, "cosWatcher", "Error")
         Directory.CreateDirectory(errorDir)
         For i As Integer = 1 To 50
