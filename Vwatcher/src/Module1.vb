@@ -235,7 +235,7 @@ Partial Module Module1
         ' Element 0 is the program itself, so UBound 6 means arguments 1 to 6 are all present.
         ' Arguments 7 and 8 are optional.
         If UBound(CommandLineArgs) < 6 Then
-            Console.WriteLine("6 Eingabeparameter werden benötigt." + Chr(13) + Chr(10) + "1.: Vollständiger Pfad zum cosPlayer." + Chr(13) + Chr(10) + "2.: Übergabeparameter an den cosPlayer(Playername). Wenn mehrere Player gleichzeitig betrieben werden, dann eine kommagetrennte Liste angeben." + Chr(13) + Chr(10) + "3.: Zeit im Sekunden, nach der der Status (Vordergrund, gestartet, Crash, etc..) überprüft wird" + Chr(13) + Chr(10) + "4.: Soll automatisch neu/gestartet werden" + Chr(13) + Chr(10) + "5.: Aufruf, der vor dem Start von cosPlayer ausgeführt wird" + Chr(13) + Chr(10) + "6.: HostURL zum cd Server (default: cd.displayhub.example)" + Chr(13) + Chr(10) + "7.: (optional) vollständiger Pfad zur config.json der cosPlayer" + Chr(13) + Chr(10) + "8.: (optional) vollständige cdpo URL (https://cdpo.displayhub.example/initdevice.html)")
+            Console.WriteLine("6 Eingabeparameter werden benötigt." + vbCrLf + "1.: Vollständiger Pfad zum cosPlayer." + vbCrLf + "2.: Übergabeparameter an den cosPlayer(Playername). Wenn mehrere Player gleichzeitig betrieben werden, dann eine kommagetrennte Liste angeben." + vbCrLf + "3.: Zeit im Sekunden, nach der der Status (Vordergrund, gestartet, Crash, etc..) überprüft wird" + vbCrLf + "4.: Soll automatisch neu/gestartet werden" + vbCrLf + "5.: Aufruf, der vor dem Start von cosPlayer ausgeführt wird" + vbCrLf + "6.: HostURL zum cd Server (default: cd.displayhub.example)" + vbCrLf + "7.: (optional) vollständiger Pfad zur config.json der cosPlayer" + vbCrLf + "8.: (optional) vollständige cdpo URL (https://cdpo.displayhub.example/initdevice.html)")
             Console.WriteLine("Taste drücken für Ende...")
             Console.ReadKey(True)
             Environment.Exit(0)
@@ -389,9 +389,8 @@ Partial Module Module1
     Public Sub MakeTopMost(MWH As IntPtr)
         Try
             SetForegroundWindow(MWH)
-            ' Flags 3 = SWP_NOSIZE (1) Or SWP_NOMOVE (2). Position and size stay; only the z-order
-            ' changes to topmost.
-            SetWindowPos(MWH, HWND_TOPMOST, 0, 0, 0, 0, 3)
+            ' SWP_NOSIZE Or SWP_NOMOVE: position and size stay; only the z-order changes to topmost.
+            SetWindowPos(MWH, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE)
         Catch ex As Exception
             If (Not String.IsNullOrEmpty(ex.Message)) Then
                 If (ex.InnerException IsNot Nothing) Then
@@ -453,7 +452,7 @@ Partial Module Module1
             ' Drops five leading characters and the last one. The rest is split as "day.month.year
             ' hour:minute". Seconds and milliseconds stay 0.
             Dim strResult As String = streamOut.Substring(5, streamOut.Length - 6)
-            strResult = strResult.Trim(Chr(34))
+            strResult = strResult.Trim(ControlChars.Quote)
             Dim StrResultArray As String() = Split(strResult, " ")
             Dim StrResultDateArray As String() = Split(StrResultArray(0), ".")
             Dim StrResultTimeArray As String() = Split(StrResultArray(1), ":")
@@ -682,18 +681,18 @@ Partial Module Module1
                         ' matches no entry are left running here; Check4MultiVplayerProcesses
                         ' kills them on the next tick.
                         If (Not String.IsNullOrEmpty(GoodMWT) AndAlso GoodMWT.Contains(":")) Then
-                            Dim meine_eingabe = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
-                            If Not String.IsNullOrEmpty(meine_eingabe) Then
-                                Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = meine_eingabe.ToLower)
+                            Dim titlePlayername = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
+                            If Not String.IsNullOrEmpty(titlePlayername) Then
+                                Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = titlePlayername.ToLower)
                                 If (Player IsNot Nothing) Then
                                     Player.VPProcessHandle = thisProcess.MainWindowHandle
                                     Player.VPProcessID = thisProcess.Id
                                     Player.IsChecked = True
-                                    WriteError($"{Date.Now.ToString} Startup: cosPlayer {meine_eingabe} in den Vordergrund gestellt.", True)
+                                    WriteError($"{Date.Now.ToString} Startup: cosPlayer {titlePlayername} in den Vordergrund gestellt.", True)
                                     MakeTopMost(Player.VPProcessHandle)
                                 End If
                             Else
-                                WriteError($"{Date.Now.ToString} Startup: cosPlayer hat keinen gültigen Namen: {meine_eingabe} --> NICHT in den Vordergrund gestellt.", True)
+                                WriteError($"{Date.Now.ToString} Startup: cosPlayer hat keinen gültigen Namen: {titlePlayername} --> NICHT in den Vordergrund gestellt.", True)
                             End If
                         Else
                             WriteError($"{Date.Now.ToString} Startup: cosPlayer hat keinen gültigen MainWindowTitle: {GoodMWT} --> NICHT in den Vordergrund gestellt.", True)
@@ -739,18 +738,18 @@ Partial Module Module1
                             Dim thisProcess As Process = Await CheckWaitMWT(p)
                             Dim GoodMWT As String = thisProcess.MainWindowTitle.ToLower
                             If (GoodMWT IsNot Nothing AndAlso GoodMWT.Contains(":")) Then
-                                Dim meine_eingabe = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
-                                If (meine_eingabe IsNot Nothing) AndAlso (meine_eingabe.ToLower = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
+                                Dim titlePlayername = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
+                                If (titlePlayername IsNot Nothing) AndAlso (titlePlayername.ToLower = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
                                     ' A same-name process that has exited is closed and its
                                     ' helpers removed. The loop goes on, and a new player may
                                     ' still be started below.
                                     If thisProcess.HasExited Then
-                                        WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {meine_eingabe} ist als Prosess noch da, aber hat den Status Exited --> Process beenden.", True)
+                                        WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {titlePlayername} ist als Prosess noch da, aber hat den Status Exited --> Process beenden.", True)
                                         Killit(thisProcess)
                                         Await KillWebView2Orphans()
                                     Else
                                         ' cosplayer_0 : Win 11
-                                        Dim processToUpdate As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = meine_eingabe.ToLower)
+                                        Dim processToUpdate As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = titlePlayername.ToLower)
                                         If Not (processToUpdate Is Nothing) Then
                                             ' The Exited handler moves from the old Process object
                                             ' to the adopted one, so only the live process reports
@@ -764,7 +763,7 @@ Partial Module Module1
                                             AddHandler processToUpdate.VPProcess.Exited, AddressOf VPProcess_Exited
                                             vpchecked = processToUpdate
                                             playerFound = True
-                                            WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {meine_eingabe} war bereits wieder neu gestartet (evt.durch Restart in cosPlayer). --> kein Neustart angestossen", True)
+                                            WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {titlePlayername} war bereits wieder neu gestartet (evt.durch Restart in cosPlayer). --> kein Neustart angestossen", True)
                                             Exit For
                                         End If
                                     End If
@@ -817,17 +816,17 @@ Partial Module Module1
                             Dim thisProcess As Process = Await CheckWaitMWT(p)
                             Dim GoodMWT As String = thisProcess.MainWindowTitle.ToLower
                             If (Not String.IsNullOrEmpty(GoodMWT) AndAlso GoodMWT.Contains(":")) Then
-                                Dim meine_eingabe = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
+                                Dim titlePlayername = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
                                 ' Compared against the lower-cased name because the title was
                                 ' lower-cased above.
-                                If (Not String.IsNullOrEmpty(meine_eingabe)) AndAlso (meine_eingabe = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
-                                    Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = meine_eingabe.ToLower)
+                                If (Not String.IsNullOrEmpty(titlePlayername)) AndAlso (titlePlayername = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
+                                    Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = titlePlayername.ToLower)
                                     If (Player IsNot Nothing) Then
                                         Player.VPProcessHandle = thisProcess.MainWindowHandle
                                         Player.VPProcessID = thisProcess.Id
                                         Player.IsChecked = True
                                         vpchecked = Player
-                                        WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {meine_eingabe} in den Vordergrund gestellt.", True)
+                                        WriteError($"{Date.Now.ToString} StartPlayer: cosPlayer {titlePlayername} in den Vordergrund gestellt.", True)
                                         MakeTopMost(Player.VPProcessHandle)
                                     End If
                                 End If
@@ -991,9 +990,9 @@ Partial Module Module1
                     Dim thisProcess As Process = Await CheckWaitMWT(p)
                     Dim GoodMWT As String = thisProcess.MainWindowTitle.ToLower
                     If (GoodMWT IsNot Nothing AndAlso GoodMWT.Contains(":")) Then
-                        Dim meine_eingabe = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
+                        Dim titlePlayername = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
                         'Massnahme vorhandene Processe merken
-                        Dim MWP As MultiVplayerP = LocalPlayer.Find(Function(x) x.Playername.ToLower = meine_eingabe.ToLower)
+                        Dim MWP As MultiVplayerP = LocalPlayer.Find(Function(x) x.Playername.ToLower = titlePlayername.ToLower)
                         If Not (MWP Is Nothing) Then
                             ' The first process for a name only marks the name as seen. Any
                             ' further one sets IsMulti, and all of them, the first included, end
@@ -1006,7 +1005,7 @@ Partial Module Module1
                                 MWP.VPProcessList.Add(thisProcess)
                             End If
                         Else
-                            WriteError($"{Date.Now.ToString} Check4MultiVplayerProcesses: der cosPlayer {meine_eingabe} ist gestartet, aber NICHT in der config.json definiert --> beenden", True)
+                            WriteError($"{Date.Now.ToString} Check4MultiVplayerProcesses: der cosPlayer {titlePlayername} ist gestartet, aber NICHT in der config.json definiert --> beenden", True)
                             Killit(thisProcess)
                             Await KillWebView2Orphans()
                         End If
@@ -1077,9 +1076,9 @@ Partial Module Module1
                         Dim thisProcess As Process = Await CheckWaitMWT(p)
                         Dim GoodMWT As String = thisProcess.MainWindowTitle.ToLower
                         If (Not String.IsNullOrEmpty(GoodMWT) AndAlso GoodMWT.Contains(":")) Then
-                            Dim meine_eingabe = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
-                            If (Not String.IsNullOrEmpty(meine_eingabe)) AndAlso (meine_eingabe.ToLower = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
-                                Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = meine_eingabe.ToLower)
+                            Dim titlePlayername = GoodMWT.Substring(0, GoodMWT.IndexOf(":"))
+                            If (Not String.IsNullOrEmpty(titlePlayername)) AndAlso (titlePlayername.ToLower = thePlayer.Playername.ToLower) Then ' cosplayer_0     : Win 11 
+                                Dim Player As VplayerP = VplayerPs.Find(Function(x) x.Playername.ToLower = titlePlayername.ToLower)
                                 If (Player IsNot Nothing) Then
                                     RemoveHandler Player.VPProcess.Exited, AddressOf VPProcess_Exited
                                     Player.VPProcess = thisProcess
@@ -1089,7 +1088,7 @@ Partial Module Module1
                                     Player.VPProcess.EnableRaisingEvents = True
                                     AddHandler Player.VPProcess.Exited, AddressOf VPProcess_Exited
                                     vpchecked = Player
-                                    WriteError($"{Date.Now.ToString} GetPlayerProcessData: cosPlayer {meine_eingabe} in den Vordergrund gestellt.", True)
+                                    WriteError($"{Date.Now.ToString} GetPlayerProcessData: cosPlayer {titlePlayername} in den Vordergrund gestellt.", True)
                                     MakeTopMost(Player.VPProcessHandle)
                                     Exit For
                                 End If
@@ -1130,9 +1129,9 @@ Partial Module Module1
 
             Await System.Threading.Tasks.Task.Delay(TTSWS)
             Dim killedProcessCount As Integer = 0
-            Dim allVPlayer As Process() = Process.GetProcessesByName(WebView2ProcessName)
-            If Not (allVPlayer Is Nothing) AndAlso allVPlayer.Length > 0 Then
-                For Each p As Process In allVPlayer
+            Dim allWebView2 As Process() = Process.GetProcessesByName(WebView2ProcessName)
+            If Not (allWebView2 Is Nothing) AndAlso allWebView2.Length > 0 Then
+                For Each p As Process In allWebView2
                     Try
                         Using processHandle As System.Management.ManagementObject = New System.Management.ManagementObject("win32_process.handle='" & p.Id.ToString & "'")
                             processHandle.Get()
@@ -1180,7 +1179,7 @@ Partial Module Module1
                     If Not String.IsNullOrEmpty(streamOut) Then
                         ' Drops five leading characters and the last one, then surrounding quotes.
                         ' A body shorter than 6 characters throws here and ends up in the log.
-                        Dim value As String = streamOut.Substring(5, streamOut.Length - 6).Trim(Chr(34))
+                        Dim value As String = streamOut.Substring(5, streamOut.Length - 6).Trim(ControlChars.Quote)
                         Dim parsedDate As DateTime
                         ' The exact day-first formats are tried first; the invariant-culture
                         ' fallback reads other layouts.
@@ -1232,7 +1231,7 @@ Partial Module Module1
     ''' callers skip their own work for this round.
     ''' </summary>
     Private Async Function Check4Update(inStartup As Boolean) As Task(Of Boolean)
-        Dim UpdateError As Boolean = False
+        Dim UpdateFound As Boolean = False
         Try
             'cosWatcher : 2.4.0.0
             'Update verify: einfaches File Abgleich
@@ -1240,25 +1239,25 @@ Partial Module Module1
             'cosPlayer beim Update moeglicherweise nicht neu gestartet, jetzt fix
             'Zeitspanne beenden und starten Player: 5000 (bei langsamerem Start), vorher zu schnell bsp.: Nur 1 Player nach dem Update.
             'Fix: Bei Beenden des cosPlayer kurz warten, sonst startet der cosPlayer nicht mehr neu. Bsp. der Taste E cosPlayer neu starten (Punkt 71)
-            'Fix: bei mehreren updates nur neusten Starten (VPlayerPs.Find(Function(x) x.Playername = meine_eingabe.ToLower)
+            'Fix: bei mehreren updates nur neusten Starten (VPlayerPs.Find(Function(x) x.Playername = titlePlayername.ToLower)
             'update delete file = updatevp.txt
 
-            Dim UpdateErrorCheck As String = IO.Path.Combine(UpdateDir, "updatevp.txt")
+            Dim UpdateMarkerFile As String = IO.Path.Combine(UpdateDir, "updatevp.txt")
             ' The marker must hold a timestamp, parsed with the machine culture. Unparsable or
             ' older than 15 minutes counts as stale: a marker stamped 10:00 is honoured until
             ' 10:15. After a stale marker is deleted, no update runs.
-            If IO.File.Exists(UpdateErrorCheck) Then
+            If IO.File.Exists(UpdateMarkerFile) Then
                 Try
                     Dim fileModTime As DateTime
-                    If DateTime.TryParse(IO.File.ReadAllText(UpdateErrorCheck), fileModTime) Then
+                    If DateTime.TryParse(IO.File.ReadAllText(UpdateMarkerFile), fileModTime) Then
                         If DateTime.Compare(fileModTime.AddMinutes(15), DateTime.Now) < 0 Then
                             ' file older than 15 minutes
-                            IO.File.Delete(UpdateErrorCheck)
+                            IO.File.Delete(UpdateMarkerFile)
                             WriteError("Check4Update: deleted outdated updatevp.txt", False)
                         End If
                     Else
                         ' invalid timestamp
-                        IO.File.Delete(UpdateErrorCheck)
+                        IO.File.Delete(UpdateMarkerFile)
                         WriteError("Check4Update: deleted outdated updatevp.txt with invalid timestamp", False)
                     End If
                 Catch ex As Exception
@@ -1266,8 +1265,8 @@ Partial Module Module1
                 End Try
             End If
 
-            If IO.File.Exists(UpdateErrorCheck) Then
-                UpdateError = True
+            If IO.File.Exists(UpdateMarkerFile) Then
+                UpdateFound = True
                 'Update on host is available
                 VPUpdaterunning = True
 
@@ -1292,7 +1291,7 @@ Partial Module Module1
                 End If
                 Await KillWebView2Orphans()
 
-                Dim UpdateError1 As Boolean = False
+                Dim UpdateFailed As Boolean = False
                 Dim UpdateErrorText As String = ""
                 Dim UpdateDirCosPlayer As String = IO.Path.Combine(UpdateDir, "cosplayer")
                 If IO.Directory.Exists(UpdateDirCosPlayer) Then
@@ -1302,50 +1301,50 @@ Partial Module Module1
                     For Each filePath As String In UpdateFiles
                         If Not String.IsNullOrEmpty(filePath) Then
                             'UpdateFileFullPath 
-                            Dim QuellFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
-                            Dim QuellDir As String = IO.Path.GetDirectoryName(QuellFullPath)
-                            If Not String.IsNullOrEmpty(QuellDir) AndAlso Not IO.Directory.Exists(QuellDir) Then
-                                IO.Directory.CreateDirectory(QuellDir)
+                            Dim TargetFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
+                            Dim TargetDir As String = IO.Path.GetDirectoryName(TargetFullPath)
+                            If Not String.IsNullOrEmpty(TargetDir) AndAlso Not IO.Directory.Exists(TargetDir) Then
+                                IO.Directory.CreateDirectory(TargetDir)
                             End If
                             'Sichern neues File
                             Try
-                                If IO.File.Exists($"{QuellFullPath}_save") Then
-                                    IO.File.Delete($"{QuellFullPath}_save")
+                                If IO.File.Exists($"{TargetFullPath}_save") Then
+                                    IO.File.Delete($"{TargetFullPath}_save")
                                 End If
-                                If IO.File.Exists(QuellFullPath) Then
+                                If IO.File.Exists(TargetFullPath) Then
                                     ' Save current file
-                                    IO.File.Copy(QuellFullPath, $"{QuellFullPath}_save")
+                                    IO.File.Copy(TargetFullPath, $"{TargetFullPath}_save")
                                 End If
                             Catch ex As Exception
-                                WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Sichern von {QuellFullPath} in _save. Fehlermeldung: {ex.Message} ", True)
-                                UpdateError1 = True
+                                WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Sichern von {TargetFullPath} in _save. Fehlermeldung: {ex.Message} ", True)
+                                UpdateFailed = True
                                 UpdateErrorText = ex.Message
                                 Exit For
                             End Try
                         End If
                     Next
-                    If Not UpdateError1 Then
+                    If Not UpdateFailed Then
                         Dim updatedVPaths As List(Of String) = New List(Of String)
                         'Kopieren neue Files
                         For Each filePath As String In UpdateFiles
                             If Not String.IsNullOrEmpty(filePath) Then
-                                Dim QuellFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
+                                Dim TargetFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
                                 Try
                                     If IO.File.Exists(filePath) Then
-                                        If IO.File.Exists(QuellFullPath) Then
-                                            IO.File.Delete(QuellFullPath)
+                                        If IO.File.Exists(TargetFullPath) Then
+                                            IO.File.Delete(TargetFullPath)
                                         End If
-                                        IO.File.Copy(filePath, QuellFullPath)
-                                        updatedVPaths.Add(QuellFullPath)
+                                        IO.File.Copy(filePath, TargetFullPath)
+                                        updatedVPaths.Add(TargetFullPath)
                                     Else
                                         WriteError($"{Date.Now.ToString} Check4Update: Fehler beim File kopieren update --> new von {filePath}. Fehlermeldung: Datei existiert nicht. ", True)
-                                        UpdateError1 = True
+                                        UpdateFailed = True
                                         UpdateErrorText = $"{Date.Now.ToString} Check4Update: Fehler beim File kopieren update --> new von {filePath}. Fehlermeldung: Datei existiert nicht. "
                                         Exit For
                                     End If
                                 Catch ex As Exception
-                                    WriteError($"{Date.Now.ToString} Check4Update: Fehler beim File kopieren update --> new von {QuellFullPath}. Fehlermeldung: {ex.Message} ", True)
-                                    UpdateError1 = True
+                                    WriteError($"{Date.Now.ToString} Check4Update: Fehler beim File kopieren update --> new von {TargetFullPath}. Fehlermeldung: {ex.Message} ", True)
+                                    UpdateFailed = True
                                     UpdateErrorText = ex.Message
                                     Exit For
                                 End Try
@@ -1353,17 +1352,17 @@ Partial Module Module1
                         Next
                         ' Phase 3, on success, removes the backups. A backup that can't be deleted
                         ' is only logged.
-                        If Not UpdateError1 Then
+                        If Not UpdateFailed Then
                             'Löschen von _save
                             For Each filePath As String In UpdateFiles
                                 If Not String.IsNullOrEmpty(filePath) Then
-                                    Dim QuellFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
+                                    Dim TargetFullPath As String = MapSourceFileToExeDir(UpdateDirCosPlayer, filePath)
                                     Try
-                                        If IO.File.Exists($"{QuellFullPath}_save") Then
-                                            IO.File.Delete($"{QuellFullPath}_save")
+                                        If IO.File.Exists($"{TargetFullPath}_save") Then
+                                            IO.File.Delete($"{TargetFullPath}_save")
                                         End If
                                     Catch ex As Exception
-                                        WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Löschen des _save Files {QuellFullPath}. Fehlermeldung: {ex.Message} ", True)
+                                        WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Löschen des _save Files {TargetFullPath}. Fehlermeldung: {ex.Message} ", True)
                                     End Try
                                 End If
                             Next
@@ -1407,7 +1406,7 @@ Partial Module Module1
                     If IO.File.Exists(UpdateStatusFN) Then
                         IO.File.Delete(UpdateStatusFN)
                     End If
-                    If UpdateError1 Then
+                    If UpdateFailed Then
                         WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Kopieren der Update Files. Originalzustand wurde wieder hergestellt.", True)
                         Try
                             Using objUpdateVPStatusFile As IO.StreamWriter = IO.File.CreateText(UpdateStatusFN)
@@ -1429,8 +1428,8 @@ Partial Module Module1
                         End Try
                     End If
                     Try
-                        If IO.File.Exists(UpdateErrorCheck) Then
-                            IO.File.Delete(UpdateErrorCheck)
+                        If IO.File.Exists(UpdateMarkerFile) Then
+                            IO.File.Delete(UpdateMarkerFile)
                         End If
                         ' The marker and staged files are removed whatever the outcome, so a
                         ' failed update is not retried unless it is staged again. The folder named
@@ -1444,8 +1443,8 @@ Partial Module Module1
                     ' Without staged files the marker is still removed, True is still returned,
                     ' and outside startup all players are restarted below.
                     WriteError($"{Date.Now.ToString} Check4Update: cosPlayer Update Verzeichnis existiert nicht, Update abgebrochen: {UpdateDirCosPlayer}", True)
-                    If IO.File.Exists(UpdateErrorCheck) Then
-                        IO.File.Delete(UpdateErrorCheck)
+                    If IO.File.Exists(UpdateMarkerFile) Then
+                        IO.File.Delete(UpdateMarkerFile)
                     End If
                 End If
                 VPUpdaterunning = False
@@ -1467,12 +1466,12 @@ Partial Module Module1
         Finally
             ' Only a timer this function paused for an update is restarted here; otherwise the
             ' caller's own check is still running and restarts it when done.
-            If (theTimer IsNot Nothing) AndAlso UpdateError Then
+            If (theTimer IsNot Nothing) AndAlso UpdateFound Then
                 theTimer.Enabled = True
                 theTimer.Start()
             End If
         End Try
-        Return UpdateError
+        Return UpdateFound
     End Function
     Private Async Sub OnTimedEvent(source As Object, e As System.Timers.ElapsedEventArgs)
         Await CheckProcess()
