@@ -180,12 +180,13 @@ Partial Public Class VplayerF
                             Dim delSaveFiles As String() = Directory.GetFiles(ExeDir, "*_save", SearchOption.AllDirectories)
                             For Each delsavefile In delSaveFiles
                                 Try
-                                    If File.Exists(delsavefile.Remove(delsavefile.Length - "_save".Length)) Then
-                                        File.Delete(delsavefile.Remove(delsavefile.Length - "_save".Length))
+                                    Dim originalfile As String = delsavefile.Remove(delsavefile.Length - "_save".Length)
+                                    If File.Exists(originalfile) Then
+                                        File.Delete(originalfile)
                                     End If
                                     ' If the copy fails, the Delete is skipped and the backup
                                     ' stays for a later attempt.
-                                    File.Copy(delsavefile, delsavefile.Remove(delsavefile.Length - "_save".Length))
+                                    File.Copy(delsavefile, originalfile)
                                     File.Delete(delsavefile)
                                 Catch ex As Exception
                                     WriteError(String.Format("DoingCosUpdate cosWatcher: Fehler beim Originalzustand wiederherstellen (Step 2) von {0}. Fehlermeldung: {1} ", delsavefile, ex.Message))
@@ -198,10 +199,11 @@ Partial Public Class VplayerF
                         Dim delSaveFiles As String() = Directory.GetFiles(ExeDir, "*_save", SearchOption.AllDirectories)
                         For Each delsavefile In delSaveFiles
                             Try
-                                If File.Exists(delsavefile.Remove(delsavefile.Length - "_save".Length)) Then
-                                    File.Delete(delsavefile.Remove(delsavefile.Length - "_save".Length))
+                                Dim originalfile As String = delsavefile.Remove(delsavefile.Length - "_save".Length)
+                                If File.Exists(originalfile) Then
+                                    File.Delete(originalfile)
                                 End If
-                                File.Copy(delsavefile, delsavefile.Remove(delsavefile.Length - "_save".Length))
+                                File.Copy(delsavefile, originalfile)
                                 File.Delete(delsavefile)
                             Catch ex As Exception
                                 WriteError(String.Format("DoingCosUpdate cosWatcher: Fehler beim Originalzustand wiederherstellen von {0}. Fehlermeldung: {1} ", delsavefile, ex.Message))
