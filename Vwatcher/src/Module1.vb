@@ -1379,8 +1379,9 @@ Partial Module Module1
                             Dim AllSaveFiles As String() = IO.Directory.GetFiles(ExeDir, "*_save", IO.SearchOption.AllDirectories)
                             For Each filePath As String In AllSaveFiles
                                 Try
-                                    If IO.File.Exists(filePath.Replace("_save", "")) Then IO.File.Delete(filePath.Replace("_save", ""))
-                                    IO.File.Copy(filePath, filePath.Replace("_save", ""))
+                                    Dim originalFile As String = filePath.Replace("_save", "")
+                                    If IO.File.Exists(originalFile) Then IO.File.Delete(originalFile)
+                                    IO.File.Copy(filePath, originalFile)
                                     IO.File.Delete(filePath)
                                 Catch ex As Exception
                                     WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Originalzustand wiederherstellen (Step 2) von {filePath}. Fehlermeldung: {ex.Message} ", True)
@@ -1392,8 +1393,9 @@ Partial Module Module1
                         Dim AllSaveFiles As String() = IO.Directory.GetFiles(ExeDir, "*_save", IO.SearchOption.AllDirectories)
                         For Each filePath As String In AllSaveFiles
                             Try
-                                If IO.File.Exists(filePath.Replace("_save", "")) Then IO.File.Delete(filePath.Replace("_save", ""))
-                                IO.File.Copy(filePath, filePath.Replace("_save", ""))
+                                Dim originalFile As String = filePath.Replace("_save", "")
+                                If IO.File.Exists(originalFile) Then IO.File.Delete(originalFile)
+                                IO.File.Copy(filePath, originalFile)
                                 IO.File.Delete(filePath)
                             Catch ex As Exception
                                 WriteError($"{Date.Now.ToString} Check4Update: Fehler beim Originalzustand wiederherstellen von {filePath}. Fehlermeldung: {ex.Message} ", True)
